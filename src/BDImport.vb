@@ -83,7 +83,7 @@ Public Class BDImport
     End Property
     Private ReadOnly Property ImportFileMask As String Implements ISAFImportExportNET.ImportFileMask
         Get
-            Return SStr(UIStrings.safStrings.str_ImportTXTXLSFileMask, "", "")
+            Return SStr(UIStrings.safStrings.strBDFileMask, "", "")
         End Get
     End Property
 
@@ -990,7 +990,7 @@ CheckFirstScan:
     ''' later imports on the same instance.
     ''' </summary>
     Private Sub Class_Initialize_Renamed()
-        mProperties = CreateParams()
+        mProperties = VB6Helper.VB6Helper.CreateParams()
         Call set_ParamsValue(mProperties, New String() {"NeedLicense"}, SAFServerAttributeEnum.AS_ATTR_REQUIRED Or SAFServerAttributeEnum.AS_ATTR_AUTOUPDATE Or SAFServerAttributeEnum.AS_ATTR_VISIBLE Or SAFServerAttributeEnum.AS_ATTR_DONOTADD)
         gArticleIDColl = New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
         gDepartmentIDColl = New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)

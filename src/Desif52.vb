@@ -117,6 +117,9 @@ Public Class Desif52
         End With
     End Function
 
+    Private Function ImportData(SAFConnect As ISAFConnect, FileName As String) As Object Implements ISAFImportExportNET.ImportData
+    End Function
+
     Private Structure ProjMapStruct
         Dim P_TABLE As String
         Dim P_SOURCE_FIELD As String

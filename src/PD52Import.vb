@@ -135,7 +135,7 @@ Public Class PD52Import
 
             str(0) = ""
             str(1) = ""
-            sIF = SStr(safStrings.str_ImportFile, str)
+            sIF = SStr(safStrings.str52FileMask, str)
             ISAFImportExportNET_ImportFileMask = sIF
         End Get
     End Property

@@ -13,7 +13,7 @@ Imports Mellaria.SAF.SAFPluginNET
 Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 
 Partial Public Class PDImport
-    Inherits ISAFImportExportNET
+    Implements ISAFImportExportNET
 
     ''' <summary>
     ''' Handles one input row per call. With bFirstScan set, it checks codes and user fields,
@@ -283,7 +283,7 @@ Partial Public Class PDImport
                     If Left(UField, 2) = "I_" Then
                         ' Check if Field exists in Table
                         If Not tObj.Fields.Exists(UField) Then
-                            mStr = SStr(safStrings.str_ErrNoField, UField)
+                            mStr = SStr(safStrings.str_FieldMissing, UField)
                             mLogCol.Add(mStr)
 
                             ' Check if is Register
@@ -313,7 +313,7 @@ Partial Public Class PDImport
                     ElseIf Left(UField, 2) = "U_" Then
                         ' Check if Field exists in Table
                         If Not tObj.Fields.Exists(UField) Then
-                            mStr = SStr(safStrings.str_ErrNoField, UField)
+                            mStr = SStr(safStrings.str_FieldMissing, UField)
                             mLogCol.Add(mStr)
                         End If
                     End If
@@ -1019,7 +1019,7 @@ InsertInvoice:
                         ' Check if Field exists in Table
                         If Not mInvoice.Fields.Exists(UField) Then
                             If bFirstScan Then
-                                mStr = SStr(safStrings.str_ErrNoField, UField)
+                                mStr = SStr(safStrings.str_FieldMissing, UField)
                                 mLogCol.Add(mStr)
                             Else
                                 Continue For
@@ -1052,7 +1052,7 @@ InsertInvoice:
                         ' Check if Field exists in Table
                         If Not mInvoice.Fields.Exists(UField) Then
                             If bFirstScan Then
-                                mStr = SStr(safStrings.str_ErrNoField, UField)
+                                mStr = SStr(safStrings.str_FieldMissing, UField)
                                 mLogCol.Add(mStr)
                             Else
                                 Continue For
@@ -1658,7 +1658,7 @@ CONTINUE_ROWS:
                 If Left(UField, 2) = "I_" Then
                     ' Check if Field exists in Table
                     If Not tObj.Fields.Exists(UField) Then
-                        mStr = SStr(safStrings.str_ErrNoField, UField)
+                        mStr = SStr(safStrings.str_FieldMissing, UField)
                         mLogCol.Add(mStr)
                         ' Check if is Register
                     Else
@@ -1682,7 +1682,7 @@ CONTINUE_ROWS:
                 ElseIf Left(UField, 2) = "U_" Then
                     ' Check if Field exists in Table
                     If Not tObj.Fields.Exists(UField) Then
-                        mStr = SStr(safStrings.str_ErrNoField, UField)
+                        mStr = SStr(safStrings.str_FieldMissing, UField)
                         mLogCol.Add(mStr)
                     End If
                 End If
@@ -1732,7 +1732,7 @@ CONTINUE_ROWS:
                     ' Check if Field exists in Table
                     If Not tObj.Fields.Exists(UField) Then
                         If bFirstScan Then
-                            mStr = SStr(safStrings.str_ErrNoField, UField)
+                            mStr = SStr(safStrings.str_FieldMissing, UField)
                             mLogCol.Add(mStr)
                         Else
                             Continue For
@@ -1766,7 +1766,7 @@ CONTINUE_ROWS:
                     ' Check if Field exists in Table
                     If Not tObj.Fields.Exists(UField) Then
                         If bFirstScan Then
-                            mStr = SStr(safStrings.str_ErrNoField, UField)
+                            mStr = SStr(safStrings.str_FieldMissing, UField)
                             mLogCol.Add(mStr)
                         Else
                             Continue For

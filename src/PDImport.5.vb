@@ -5,9 +5,9 @@ Imports Mellaria.SAF.SAFPluginNET
 Imports Mellaria.SAF.SAFTypeLibNET
 
 Partial Public Class PDImport
-    Inherits SAFPluginNET.ISAFImportExportNET
+    Implements SAFPluginNET.ISAFImportExportNET
 
-    Public Function ExportData(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object
+    Public Function ExportData(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements ISAFImportExportNET.ExportData
         Dim result As Object = Nothing
 
         Return result
@@ -16,14 +16,14 @@ Partial Public Class PDImport
     ''' <summary>
     ''' Auto-implemented property; it stays False until a caller assigns it.
     ''' </summary>
-    Public Property IsNETPlugin As Boolean
+    Public Property IsNETPlugin As Boolean Implements ISAFImportExportNET.IsNETPlugin
 
     ''' <summary>
     ''' Auto-implemented property; it stays Nothing until a caller assigns it.
     ''' </summary>
-    Public Property Mode As String
+    Public Property Mode As String Implements ISAFImportExportNET.Mode
 
-    Public Function SetOptions(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object) As Boolean
+    Public Function SetOptions(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object) As Boolean Implements ISAFImportExportNET.SetOptions
         Dim result As Boolean
 
         Return result

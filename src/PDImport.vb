@@ -37,7 +37,7 @@ Partial Public Class PDImport
         Get
             ' The mask is fetched from the UI string table on every read, so it follows the
             ' current UI language. The two empty arguments leave its placeholders blank.
-            ISAFImportExportNET_ImportFileMask = UIStrings.SStr(UIStrings.safStrings.STR__GENERIC_FILE_DIALOG__1, "", "")
+            ISAFImportExportNET_ImportFileMask = UIStrings.SStr(UIStrings.safStrings.strFileMask, "", "")
         End Get
     End Property
 

@@ -16,6 +16,7 @@ Module UIStrings
         strFileMask
         str52FileMask
         strBDFileMask
+        str_DBFFileMask
 
         str_ImportBank
         str_Date
@@ -89,6 +90,7 @@ Module UIStrings
         Call Map_Str(safStrings.strFileMask, "PDImport invoices file (*%s.txt;*%s.dbf;*%s.csv;*%s.accdb)|*%s.txt;*%s.dbf;*%s.csv;*%s.accdb", "PDImport arvete fail (*%s.txt;*%s.dbf;*%s.csv;*%s.accdb)|*%s.txt;*%s.dbf;*%s.csv;*%s.accdb")
         Call Map_Str(safStrings.str52FileMask, "PDImport invoices file (*%s.txt)|*%s.txt", "PDImport arvete fail (*%s.txt)|*%s.txt")
         Call Map_Str(safStrings.strBDFileMask, "PDImport file (*%s.dbf;*%s.txt;*%s.csv)|*%s.dbf;*%s.txt;*%s.csv", "PDImport fail (*%s.dbf;*%s.txt;*%s.csv)|*%s.dbf;*%s.txt;*%s.csv")
+        Call Map_Str(safStrings.str_DBFFileMask, "SAF 5.2 file (K*%s.dbf)|K*%s.dbf", "SAF 5.2 fail (K*%s.dbf)|K*%s.dbf")
 
         Call Map_Str(safStrings.str_row, "Row:", "Rida:")
         Call Map_Str(safStrings.str_ImportBank, "Import Bank Documents...", "Pangadokumentide import...")
