@@ -8,6 +8,8 @@ Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.SAFPluginNET
 Imports Mellaria.SAF.VB6Helper
 Imports Mellaria.SAF.SAFCompNET
+Imports Mellaria.SAF.ServFunctions
+Imports System.IO
 ''' <summary>
 ''' Importer for the 5.2 decode entry. It keeps the OleDb connection state, the current row and the
 ''' host callback between calls.
@@ -117,7 +119,399 @@ Public Class Desif52
         End With
     End Function
 
+    ''' <summary>
+    ''' Decodes a 5.2 booking file K*.dbf into booking orders in two passes. The first pass reads
+    ''' every row and looks up each code column of ProjMap by ExportCode in its register; a code
+    ''' that no record or several records carry is collected in mLogCol. After the user's answer the
+    ''' second pass writes the booking orders and their rows. It always returns Nothing; results go
+    ''' to the .err file and the dialogs.
+    ''' </summary>
     Private Function ImportData(SAFConnect As ISAFConnect, FileName As String) As Object Implements ISAFImportExportNET.ImportData
+        ' mStr holds the message reported at Err_Out; mStr2 is the current row's result.
+        Dim mStr As String = ""
+        Dim mStr2 As String
+        Dim mCodeErr As String
+        Dim LF As String = ""
+        Dim ErrDesc As String
+        Dim mDir As String
+        Dim mFile As String
+        Dim mDocName As String = "BDBookingO"
+        Dim mLog As String
+        Dim mColumn As String
+        Dim RowCount As Integer
+        Dim R As Integer
+        Dim i As Integer
+        Dim bOK As Boolean
+        Dim bFirstScan As Boolean
+        Dim ProjMap(6) As ProjMapStruct
+        Dim mCodes(6) As String
+        Dim mIDs(6) As Integer
+        Dim CodeIDColl As New Dictionary(Of String, Integer)
+        Dim ob As ISAFObject
+        Dim mInvoice As ISAFObject = Nothing
+        Dim objParams As ISAFParams
+        Dim mDocDate As Date
+        Dim mDealDate As Date
+        Dim mDocNo As String = ""
+        Dim mDescription As String = ""
+        Dim mAmount As Decimal
+        Dim mLastDocStr As String = ""
+        Dim mDocErr As String = ""
+        Dim strSQL As String
+        Dim strFields As String
+        Dim strValues As String
+
+        On Error GoTo Err_Out
+        mSAFConnect = SAFConnect
+
+        If mSAFConnect Is Nothing Then
+            Return Nothing
+        End If
+
+        ' The default unit is looked up as in BDImport: by SAFINDEX first, then by code "tk", then
+        ' by "-". If none exists, the import stops.
+        ob = mSAFConnect.Parent.InitObject("Select ID from GRUnit where SAFINDEX='SAFTk'", "", "", "", SAFRecordSetType.AS_REC_FORWARD_INSERT)
+        If ob.EOF Then
+            ob = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='tk'", "", "", "", SAFRecordSetType.AS_REC_FORWARD_INSERT)
+        End If
+        If ob.EOF Then
+            ob = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='-'", "", "", "", SAFRecordSetType.AS_REC_FORWARD_INSERT)
+        End If
+        If ob.EOF Then
+            mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrUnit), 48, "", "", 0)
+            GoTo Err_Out
+        End If
+        mDefaultIDGRUnit = ob.Field("ID")
+        ob = Nothing
+        mSAFServer = mSAFConnect.Parent
+
+        ' One entry per code column of the file. P_DEST_FIELD is the row field it fills; for a
+        ' debit/credit pair it is the name after the IDD_/IDC_ prefix and both sides get the ID.
+        ' As in BDImport's type M, Konto and Yksus are the debit side, ArtKonto and ArtKoht the
+        ' credit side, and the project goes to both sides. BDImport puts none of them on the
+        ' document header, so no entry sets P_IN_GDOCUMENT.
+        With ProjMap(0) : .P_TABLE = "BRAccount" : .P_SOURCE_FIELD = "Konto" : .P_DEST_FIELD = "IDD_Account" : .P_IN_ROWS = True : End With
+        With ProjMap(1) : .P_TABLE = "BRAccount" : .P_SOURCE_FIELD = "ArtKonto" : .P_DEST_FIELD = "IDC_Account" : .P_IN_ROWS = True : End With
+        With ProjMap(2) : .P_TABLE = "GRDepartment" : .P_SOURCE_FIELD = "Yksus" : .P_DEST_FIELD = "IDD_GRDepartment" : .P_IN_ROWS = True : End With
+        With ProjMap(3) : .P_TABLE = "GRDepartment" : .P_SOURCE_FIELD = "ArtKoht" : .P_DEST_FIELD = "IDC_GRDepartment" : .P_IN_ROWS = True : End With
+        With ProjMap(4) : .P_TABLE = "GRProject" : .P_SOURCE_FIELD = "Projekt" : .P_DEST_FIELD = "GRProject" : .P_IS_DEBIT_CREDIT = True : .P_IN_ROWS = True : End With
+        With ProjMap(5) : .P_TABLE = "EREMPLOYEE" : .P_SOURCE_FIELD = "Teostaja" : .P_DEST_FIELD = "IDWorker" : .P_IN_ROWS = True : End With
+        With ProjMap(6) : .P_TABLE = "GRArticle" : .P_SOURCE_FIELD = "Artikkel" : .P_DEST_FIELD = "IDGRArticle" : .P_IN_ROWS = True : End With
+
+        ' mStr is set before each stage, so a runtime error that jumps to Err_Out is reported with
+        ' the text of the stage that failed.
+        mStr = UIStrings.SStr(UIStrings.safStrings.str_ErrOpenFile)
+        ' This file has no Option Compare Text, so the extension is compared in lower case.
+        If LCase(Right(FileName, 4)) <> ".dbf" Then GoTo Err_Out
+        mOLEConn = New OleDbConnection
+        ' FileName must contain a backslash. Without one, Left gets a negative length and the error
+        ' handler takes over.
+        mDir = Left(FileName, InStrRev(FileName, "\") - 1)
+        mFile = Right(FileName, Len(FileName) - Len(mDir) - 1)
+        mFile = Left(mFile, Len(mFile) - 4)
+        ' The folder is the data source and the file name without .dbf is the table name.
+        mOLEConn.ConnectionString = "Provider=VFPOLEDB.1;Data Source=" + mDir
+        mOLEConn.Open()
+        mOLECommand = New OleDbCommand("select * from " & mFile, mOLEConn)
+        mOleDataAdapter = New OleDbDataAdapter(mOLECommand)
+        DT = New DataTable
+        mOleDataAdapter.Fill(DT)
+        If DT.Rows.Count = 0 Then GoTo Err_Out
+        RowCount = DT.Rows.Count
+
+        ' Every column read below must be in the file. CheckField shows its own message for the
+        ' first one missing, and the import stops without writing anything.
+        For Each mColumn In New String() {"VormKuup", "Kuupaev", "DokNr", "Vali", "Summa"}
+            If Not CheckField(DT, mColumn) Then GoTo CleanUp
+        Next
+        For i = 0 To UBound(ProjMap)
+            If Not CheckField(DT, ProjMap(i).P_SOURCE_FIELD) Then GoTo CleanUp
+        Next
+
+        ' A value of 0 means the option is not set for this user.
+        mDocTypeID = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "GRDocType", 0, False)
+        mDocSeriesID = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "GRDocSeries", 0, False)
+        If mDocTypeID = 0 Then
+            mStr = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER)
+            GoTo Err_Out
+        ElseIf mDocSeriesID = 0 Then
+            mStr = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER)
+            GoTo Err_Out
+        End If
+
+        If Not mCallback Is Nothing Then
+            ' Two ticks per row for the two passes plus two extra.
+            Call mCallback.Notify(124, AS_NOTIFY_INIT_BAR, "", RowCount * 2 + 2)
+            Call mCallback.Notify(124, AS_NOTIFY_UPDATE_BAR, "", Nothing)
+        End If
+
+        mStr = UIStrings.SStr(UIStrings.safStrings.str_ErrDataError)
+
+        bFirstScan = True
+        mLogCol = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+
+FirstScan:
+        For R = 0 To RowCount - 1
+            mCurrentRow = DT.Rows(R)
+            mStr2 = ""
+            ' OADate 0 is the "no date" marker, so an empty or invalid date fails the check below.
+            mDocDate = Date.FromOADate(0)
+            mDealDate = Date.FromOADate(0)
+            mDocNo = ""
+            mDescription = ""
+            mAmount = 0
+            With mCurrentRow
+                On Error Resume Next
+                If IsDate(.Item("VormKuup")) Then mDocDate = CDate(.Item("VormKuup"))
+                If IsDate(.Item("Kuupaev")) Then mDealDate = CDate(.Item("Kuupaev"))
+                mDocNo = FieldToText(.Item("DokNr"))
+                mDescription = FieldToText(.Item("Vali"))
+                mAmount = CDec(.Item("Summa"))
+                For i = 0 To UBound(ProjMap)
+                    mCodes(i) = FieldToText(.Item(ProjMap(i).P_SOURCE_FIELD))
+                Next
+                On Error GoTo Err_Out
+            End With
+
+            ' If only one of the two dates is given, it fills in the other.
+            If CLng(mDealDate.ToOADate) = 0 Then
+                mDealDate = mDocDate
+            ElseIf CLng(mDocDate.ToOADate) = 0 Then
+                mDocDate = mDealDate
+            End If
+
+            If CLng(mDocDate.ToOADate) = 0 Then
+                mStr2 = UIStrings.SStr(UIStrings.safStrings.str_ErrDocDate)
+            ElseIf mDocNo = "" Then
+                mStr2 = UIStrings.SStr(UIStrings.safStrings.str_ErrDocNoEmpty)
+            ElseIf mAmount = 0 Then
+                mStr2 = UIStrings.SStr(UIStrings.safStrings.str_ErrAmountIsEmpty)
+            End If
+
+            ' The decode: an empty code stays 0 and is written as NULL. A code found once is kept
+            ' in CodeIDColl, so the second pass does not query it again.
+            If mStr2 = "" Then
+                For i = 0 To UBound(ProjMap)
+                    mIDs(i) = 0
+                    If mCodes(i) <> "" Then
+                        If CodeIDColl.ContainsKey(ProjMap(i).P_TABLE & vbTab & mCodes(i)) Then
+                            mIDs(i) = CodeIDColl(ProjMap(i).P_TABLE & vbTab & mCodes(i))
+                        Else
+                            mCodeErr = ""
+                            ob = mSAFConnect.Parent.InitObject("select ID, Code from " & ProjMap(i).P_TABLE & " where ExportCode='" & Replace(mCodes(i), "'", "''") & "'", , , , SAFRecordSetType.astConfig)
+                            If ob.EOF Then
+                                mCodeErr = UIStrings.SStr(UIStrings.safStrings.str_ErrMissing) & " " & mSAFConnect.Parent.Translate(ProjMap(i).P_TABLE, SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & ": " & mCodes(i)
+                            Else
+                                mIDs(i) = CInt(ob.Field("ID"))
+                                ob.NextRec()
+                                If ob.EOF Then
+                                    CodeIDColl.Add(ProjMap(i).P_TABLE & vbTab & mCodes(i), mIDs(i))
+                                Else
+                                    ' Several records carry the code, so none of them is taken.
+                                    ' The query is opened again, so CheckCode lists them from the
+                                    ' first.
+                                    mIDs(i) = 0
+                                    ob = mSAFConnect.Parent.InitObject("select ID, Code from " & ProjMap(i).P_TABLE & " where ExportCode='" & Replace(mCodes(i), "'", "''") & "'", , , , SAFRecordSetType.astConfig)
+                                    mCodeErr = UIStrings.SStr(UIStrings.safStrings.str_ErrSeveralCodes) & " " & mSAFConnect.Parent.Translate(ProjMap(i).P_TABLE, SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & ": " & CheckCode(ob, mCodes(i))
+                                End If
+                            End If
+                            ob = Nothing
+                            If mCodeErr <> "" Then
+                                If bFirstScan Then
+                                    ' The set ignores duplicates, so a code used on many rows is
+                                    ' listed once.
+                                    mLogCol.Add(mCodeErr)
+                                ElseIf mStr2 = "" Then
+                                    ' In the second pass the row is not written and its result is
+                                    ' its first code that could not be decoded.
+                                    mStr2 = mCodeErr
+                                End If
+                            End If
+                        End If
+                    End If
+                Next
+            End If
+
+            If Not bFirstScan Then
+                If mStr2 = "" Then
+                    ' A new booking order starts when the date, deal date, number or description
+                    ' changes. The previous one gets its AfterUpdate first.
+                    If mLastDocStr <> CStr(mDocDate) & CStr(mDealDate) & mDocNo & mDescription Then
+                        If Not mInvoice Is Nothing Then
+                            If Not mInvoice.EOF And Not mInvoice.BOF Then
+                                objParams = mSAFConnect.Parent.newISAFParams
+                                Call set_ParamsValue(objParams, New String() {"ID", "1"}, mInvoice.Field("ID"))
+                                mInvoice.Execute("AfterUpdate", objParams, 0)
+                                objParams = Nothing
+                            End If
+                            mInvoice = Nothing
+                        End If
+                        mLastDocStr = CStr(mDocDate) & CStr(mDealDate) & mDocNo & mDescription
+
+                        ' The "0=1" filter opens an empty recordset used only to insert the
+                        ' document.
+                        mInvoice = mSAFConnect.Parent.InitObject(mDocName, "", "0=1", "", SAFRecordSetType.AS_REC_FORWARD_INSERT)
+                        With mInvoice
+                            .Execute("DisableLogging", Nothing, 0)
+                            .AddNew()
+                            .Field("IDSAFUser") = mSAFConnect.UserID
+                            .Field("IDGRDocType") = mDocTypeID
+                            .Field("IDGRDocSeries") = mDocSeriesID
+                            .Field("SourceDocNo") = mDocNo
+                            .Field("DocDate") = mDealDate
+                            .Field("DealDate") = mDealDate
+                            .Field("Explanation") = mDescription
+                            ' The header fields of ProjMap take the IDs of the document's first row.
+                            For i = 0 To UBound(ProjMap)
+                                If ProjMap(i).P_IN_GDOCUMENT And mIDs(i) <> 0 Then
+                                    If ProjMap(i).P_IS_DEBIT_CREDIT Then
+                                        .Field("IDD_" & ProjMap(i).P_DEST_FIELD) = mIDs(i)
+                                        .Field("IDC_" & ProjMap(i).P_DEST_FIELD) = mIDs(i)
+                                    Else
+                                        .Field(ProjMap(i).P_DEST_FIELD) = mIDs(i)
+                                    End If
+                                End If
+                            Next
+                            .Update()
+                            If .IsValid Then
+                                mDocErr = ""
+                                ' A creation log entry is written only when GetAudit returns 8.
+                                If mSAFConnect.GetAudit(0, "Document", mDocName, 0, 8) = 8 Then
+                                    mSAFConnect.WriteLog(AS_LOG_CREATE, mDocName, CInt(.Field("ID")), mDocName & " Added ID:" & CStr(.Field("ID")) & vbCrLf & "From: PDIMPORT", "", 0)
+                                End If
+                            Else
+                                mDocErr = Convert.ToString(.Attributes(ISAFObjectAttributeEnum.AS_ATTR_ERRORSTR))
+                                If mDocErr = "" Then mDocErr = UIStrings.SStr(UIStrings.safStrings.str_ErrInsertRecord)
+                            End If
+                            .Execute("EnableLogging", Nothing, 0)
+                        End With
+                        If mDocErr <> "" Then mInvoice = Nothing
+                    End If
+
+                    If mInvoice Is Nothing Then
+                        ' Every row of a booking order that could not be saved gets its message.
+                        mStr2 = mDocErr
+                    Else
+                        strFields = ""
+                        strValues = ""
+                        For i = 0 To UBound(ProjMap)
+                            If ProjMap(i).P_IN_ROWS Then
+                                If ProjMap(i).P_IS_DEBIT_CREDIT Then
+                                    strFields = strFields & ", IDD_" & ProjMap(i).P_DEST_FIELD & ", IDC_" & ProjMap(i).P_DEST_FIELD
+                                    strValues = strValues & ", " & If(mIDs(i) = 0, "NULL", CStr(mIDs(i))) & ", " & If(mIDs(i) = 0, "NULL", CStr(mIDs(i)))
+                                Else
+                                    strFields = strFields & ", " & ProjMap(i).P_DEST_FIELD
+                                    strValues = strValues & ", " & If(mIDs(i) = 0, "NULL", CStr(mIDs(i)))
+                                End If
+                            End If
+                        Next
+                        strSQL = "INSERT INTO " & mDocName & "Row (Amount, ID" & mDocName & strFields & ") VALUES (" & SQLDouble(mAmount) & ", " & CStr(mInvoice.Field("ID")) & strValues & ")"
+                        If mSAFConnect.ExecuteSQL(strSQL, AS_SQL_NOLOG) Then
+                            mStr2 = "OK!"
+                        Else
+                            mStr2 = UIStrings.SStr(UIStrings.safStrings.str_ErrInsertRecord)
+                        End If
+                    End If
+                End If
+
+                ' The status is padded to 40 characters, as in BDImport.
+                LF = If(Trim(LF) = "", "", LF & vbCrLf) & UIStrings.SStr(UIStrings.safStrings.str_row) & R + 1 & " " & mStr2 & New String(" "c, 40 - If(Len(mStr2) < 40, Len(mStr2), 39)) & " Doc no: " & mDocNo & "   Date: " & mDocDate
+            End If
+
+            If Not mCallback Is Nothing Then
+                ' A False return from Notify means the user cancelled. CleanUp skips the log and
+                ' dialogs, and bOK stays False, so the file is not renamed.
+                If Not mCallback.Notify(124, AS_NOTIFY_UPDATE_BAR, "", Nothing) Then
+                    GoTo CleanUp
+                End If
+            End If
+        Next
+
+        If bFirstScan Then
+            mStr2 = ""
+            For Each mLog In mLogCol
+                mStr2 = mStr2 & vbCrLf & mLog
+            Next
+            If mStr2 <> "" Then
+                ' The codes that could not be decoded head the log.
+                LF = mStr2
+                ' Only a return of 6 starts the writing pass. Any other answer goes to NextFile, so
+                ' nothing is written and the file keeps its name.
+                If mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrLogQuestion) & vbCrLf & mStr2, 308, "", "", 0) <> 6 Then
+                    GoTo NextFile
+                End If
+            End If
+            ' The second pass reads every row again from the start.
+            bFirstScan = False
+            GoTo FirstScan
+        End If
+
+        ' A booking order gets its AfterUpdate only when the next one starts, so the last one gets
+        ' it here.
+        If Not mInvoice Is Nothing Then
+            If Not mInvoice.EOF And Not mInvoice.BOF Then
+                objParams = mSAFConnect.Parent.newISAFParams
+                Call set_ParamsValue(objParams, New String() {"ID", "1"}, mInvoice.Field("ID"))
+                mInvoice.Execute("AfterUpdate", objParams, 0)
+                objParams = Nothing
+            End If
+            mInvoice = Nothing
+        End If
+
+        bOK = True
+
+NextFile:
+        mStr = LF
+        ' The description must be read before On Error Resume Next, which clears Err.
+        ErrDesc = Err.Description
+        On Error Resume Next
+        ' The log replaces the last three characters of the path, so "K1.dbf" becomes "K1.err".
+        Dim wStream As StreamWriter = New StreamWriter(Left(FileName, Len(FileName) - 3) & "err")
+        wStream.WriteLine("****** Errors " & Today() & " " & TimeOfDay & " ******" & vbCrLf & mStr & vbCrLf & ErrDesc)
+        wStream.Close()
+        If Not mCallback Is Nothing And Not bFirstScan Then
+            Call mCallback.Notify(124, AS_NOTIFY_STATUS_TEXT, " ", Nothing)
+            Call mCallback.Notify(124, 0, "", Nothing)
+
+            ' The results window opens only after the writing pass.
+            Dim Result As frmImpMessagesBase = New frmImpMessagesBase
+            Result.Messages = LF
+            Result.ShowDialog()
+            Result.Dispose()
+            Result = Nothing
+        End If
+        ' Clearing mStr makes the fall-through into Err_Out write and show nothing.
+        mStr = ""
+
+Err_Out:
+        ErrDesc = Err.Description
+        On Error Resume Next
+        If mStr <> "" Then
+            Dim errStream As StreamWriter = New StreamWriter(Left(FileName, Len(FileName) - 3) & "err")
+            errStream.WriteLine("****** Errors " & Today() & " " & TimeOfDay & " ******" & vbCrLf & mStr & vbCrLf & ErrDesc)
+            errStream.Close()
+            If Not mCallback Is Nothing Then
+                Call mCallback.Notify(124, AS_NOTIFY_STATUS_TEXT, " ", Nothing)
+                Call mCallback.MsgBox(124, mStr & vbCrLf & ErrDesc, 48, "", "", 0)
+            End If
+        End If
+CleanUp:
+        On Error Resume Next
+        ob = Nothing
+        mInvoice = Nothing
+        ' mOLEConn is Nothing when its creation failed. It is tested rather than left to Resume Next,
+        ' which does not cover an error raised while Err_Out is handling another one.
+        If Not mOLEConn Is Nothing Then
+            mOLEConn.Close()
+        End If
+
+        ' Only a completed import renames the file to .old, so a failed, declined or cancelled file
+        ' can be imported again.
+        If bOK Then
+            Rename(FileName, FileName & ".old")
+        End If
+
+        Err.Clear()
     End Function
 
     Private Structure ProjMapStruct

@@ -48,6 +48,7 @@ Module UIStrings
         str_ErrUnit
 
         str_ErrMissing
+        str_ErrSeveralCodes
         str_FieldMissing
 
         str_CheckResults
@@ -108,6 +109,7 @@ Module UIStrings
         Call Map_Str(safStrings.str_RecreateBDBookingOAll, "Recreate all booking orders", "Tekita kõik rmp.orderid üle")
         Call Map_Str(safStrings.str_ErrLogQuestion, "Ignore errors and continue import?", "Kas jätkata importi sõltumata vigadest?")
         Call Map_Str(safStrings.str_ErrMissing, "Missing", "Puudub")
+        Call Map_Str(safStrings.str_ErrSeveralCodes, "Export code not unique in", "Ekspordikood pole unikaalne registris")
         Call Map_Str(safStrings.str_FieldMissing, "Field %s missing", "SAFis puudub väli nimega %s")
 
         Call Map_Str(safStrings.str_ErrDataError, "Data import error: ", "Viga andmete impordil: ")
