@@ -302,7 +302,7 @@ FirsScan:
                         GoTo NextFile
                     End If
                 Else
-                    bFirstScan = False
+                    bFirstScan = False : GoTo FirsScan
                 End If
             Else
             End If
@@ -407,7 +407,7 @@ RestartSCan:
                         GoTo NextFile
                     End If
                 Else
-                    bFirstScan = False
+                    bFirstScan = False : GoTo RestartSCan
                 End If
             Else
             End If
@@ -542,8 +542,8 @@ CleanUp:
                 mDepartment = FieldToText(.Item("Yksus"))
                 mWorker = FieldToText(.Item("Teostaja"))
                 mProject = FieldToText(.Item("Projekt"))
-                mDocDate = If(IsDate(.Item("VormKuup")), CDate(.Item("VormKuup")), New Date(1900, 1, 1))
-                mDealDate = If(IsDate(.Item("Kuupaev")), CDate(.Item("Kuupaev")), New Date(1900, 1, 1))
+                mDocDate = If(IsDate(.Item("VormKuup")), CDate(.Item("VormKuup")), Date.FromOADate(0))
+                mDealDate = If(IsDate(.Item("Kuupaev")), CDate(.Item("Kuupaev")), Date.FromOADate(0))
                 mAccount = FieldToText(.Item("Konto"))
                 mDocNo = FieldToText(.Item("DokNr"))
                 mDescription = FieldToText(.Item("Vali"))
@@ -575,8 +575,8 @@ CleanUp:
             mDepartment = FieldToText(CurrentRowArr(mFields.Item("Yksus")))
             mWorker = FieldToText(CurrentRowArr(mFields.Item("Teostaja")))
             mProject = FieldToText(CurrentRowArr(mFields.Item("Projekt")))
-            mDocDate = If(IsDate(CurrentRowArr(mFields.Item("VormKuup"))), CDate(CurrentRowArr(CShort(mFields.Item("VormKuup")))), New Date(1900, 1, 1))
-            mDealDate = If(IsDate(CurrentRowArr(CShort(mFields.Item("Kuupaev")))), CDate(CurrentRowArr(CShort(mFields.Item("Kuupaev")))), New Date(1900, 1, 1))
+            mDocDate = If(IsDate(CurrentRowArr(mFields.Item("VormKuup"))), CDate(CurrentRowArr(CShort(mFields.Item("VormKuup")))), Date.FromOADate(0))
+            mDealDate = If(IsDate(CurrentRowArr(CShort(mFields.Item("Kuupaev")))), CDate(CurrentRowArr(CShort(mFields.Item("Kuupaev")))), Date.FromOADate(0))
             mAccount = FieldToText(CurrentRowArr(CShort(mFields.Item("Konto"))))
             mDocNo = FieldToText(CurrentRowArr(CShort(mFields.Item("DokNr"))))
             mDescription = FieldToText(CurrentRowArr(CShort(mFields.Item("Vali"))))

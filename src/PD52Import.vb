@@ -292,9 +292,9 @@ Public Class PD52Import
         mLogCol = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Do
             For vbRet = 0 To j
-                ' Trim also removes leading blanks. The fixed column positions used in
-                ' CheckRowData hold only when the partner field does not start with a space.
-                mFileRow = Trim(vFileRows(vbRet))
+                ' Only trailing blanks are cut, so an empty partner field keeps the fixed columns
+                ' in place.
+                mFileRow = RTrim(vFileRows(vbRet))
 
                 continueScan = CheckRowData()
                 ' Empty rows and rows that fail conversion return IncorrectInvoice and are skipped

@@ -18,6 +18,7 @@ Public Class TestHost
     Public Shown As String
 
     Public Sub New()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("et-EE")
         Directory.CreateDirectory(Folder)
         DatabaseFile = Path.Combine(Folder, "saf.db")
         Using server As New SQLiteServer(DatabaseFile)
