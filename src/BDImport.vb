@@ -499,8 +499,9 @@ Err_Out:
 CleanUp:
         On Error Resume Next
         objParams = Nothing
-        ' mOLEConn is Nothing for text files; the error is ignored under Resume Next.
-        mOLEConn.Close()
+        ' mOLEConn is Nothing for text files and when its creation failed. It is tested rather than
+        ' left to Resume Next, which does not cover an error raised while Err_Out is handling another.
+        If Not mOLEConn Is Nothing Then mOLEConn.Close()
 
         ' Only a completed import renames the file to .old, so a failed, declined or cancelled
         ' file can be imported again.

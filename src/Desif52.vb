@@ -149,7 +149,6 @@ Public Class Desif52
         Dim CodeIDColl As New Dictionary(Of String, Integer)
         Dim ob As ISAFObject
         Dim mInvoice As ISAFObject = Nothing
-        Dim objParams As ISAFParams
         Dim mDocDate As Date
         Dim mDealDate As Date
         Dim mDocNo As String = ""
@@ -337,15 +336,7 @@ FirstScan:
                     ' A new booking order starts when the date, deal date, number or description
                     ' changes. The previous one gets its AfterUpdate first.
                     If mLastDocStr <> CStr(mDocDate) & CStr(mDealDate) & mDocNo & mDescription Then
-                        If Not mInvoice Is Nothing Then
-                            If Not mInvoice.EOF And Not mInvoice.BOF Then
-                                objParams = mSAFConnect.Parent.newISAFParams
-                                Call set_ParamsValue(objParams, New String() {"ID", "1"}, mInvoice.Field("ID"))
-                                mInvoice.Execute("AfterUpdate", objParams, 0)
-                                objParams = Nothing
-                            End If
-                            mInvoice = Nothing
-                        End If
+                        AfterUpdate(mInvoice)
                         mLastDocStr = CStr(mDocDate) & CStr(mDealDate) & mDocNo & mDescription
 
                         ' The "0=1" filter opens an empty recordset used only to insert the
@@ -448,15 +439,7 @@ FirstScan:
 
         ' A booking order gets its AfterUpdate only when the next one starts, so the last one gets
         ' it here.
-        If Not mInvoice Is Nothing Then
-            If Not mInvoice.EOF And Not mInvoice.BOF Then
-                objParams = mSAFConnect.Parent.newISAFParams
-                Call set_ParamsValue(objParams, New String() {"ID", "1"}, mInvoice.Field("ID"))
-                mInvoice.Execute("AfterUpdate", objParams, 0)
-                objParams = Nothing
-            End If
-            mInvoice = Nothing
-        End If
+        AfterUpdate(mInvoice)
 
         bOK = True
 
@@ -513,6 +496,21 @@ CleanUp:
 
         Err.Clear()
     End Function
+
+    ''' <summary>
+    ''' Runs the host's AfterUpdate on a booking order that was written, and lets it go.
+    ''' </summary>
+    Private Sub AfterUpdate(ByRef pDoc As ISAFObject)
+        Dim objParams As ISAFParams
+        If Not pDoc Is Nothing Then
+            If Not pDoc.EOF And Not pDoc.BOF Then
+                objParams = mSAFConnect.Parent.newISAFParams
+                Call set_ParamsValue(objParams, New String() {"ID", "1"}, pDoc.Field("ID"))
+                pDoc.Execute("AfterUpdate", objParams, 0)
+            End If
+            pDoc = Nothing
+        End If
+    End Sub
 
     Private Structure ProjMapStruct
         Dim P_TABLE As String

@@ -110,7 +110,7 @@ Module UIStrings
         Call Map_Str(safStrings.str_ErrLogQuestion, "Ignore errors and continue import?", "Kas jätkata importi sõltumata vigadest?")
         Call Map_Str(safStrings.str_ErrMissing, "Missing", "Puudub")
         Call Map_Str(safStrings.str_ErrSeveralCodes, "Export code not unique in", "Ekspordikood pole unikaalne registris")
-        Call Map_Str(safStrings.str_FieldMissing, "Field %s missing", "SAFis puudub väli nimega %s")
+        Call Map_Str(safStrings.str_FieldMissing, "Missing field %s", "SAFis puudub väli nimega %s")
 
         Call Map_Str(safStrings.str_ErrDataError, "Data import error: ", "Viga andmete impordil: ")
         Call Map_Str(safStrings.str_ErrExportCodesNotFound, "Export codes for %s not found", "Puuduvad %s koodid")

@@ -93,12 +93,13 @@ Public Class ImporterRulesTests
     <Fact>
     Public Sub PDImportAsksAfterTheFirstPassAndWritesOnlyWhenAccepted()
         Using host As TestHost = NewHost()
-            Dim rows As String() = {"Yksus;DokNr;VormKuup;Konto;Artikkel;Kogus;Summa",
-                                    "C001;INV-1;15.01.2024;9999;ART1;1;10.00",
-                                    "C001;INV-2;15.01.2024;;ART1;1;5.00"}
+            Dim rows As String() = {"Yksus;DokNr;VormKuup;Konto;Artikkel;Kogus;Summa;U_Note",
+                                    "C001;INV-1;15.01.2024;9999;ART1;1;10.00;x",
+                                    "C001;INV-2;15.01.2024;;ART1;1;5.00;y"}
             Dim file As String = host.WriteFile("XM01.txt", rows)
             host.Run("PDImport", file, "n" & vbLf)
             Assert.Contains("Ignore errors and continue import?", host.Output)
+            Assert.Contains("Missing field U_Note", host.Output)
             Assert.Equal(0L, Count(host, "SELECT COUNT(*) FROM SDInvoice"))
             Assert.False(IO.File.Exists(file & ".old"))
             Assert.Null(host.Shown)

@@ -32,13 +32,13 @@ Public Class RulesTests
     <Fact>
     Public Sub SStrFillsMarkersInOrder()
         UseLanguage(SAFLanguageEnum.SAFEnglish)
-        Assert.Equal("Field Amount missing", UIStrings.SStr(S.str_FieldMissing, "Amount"))
+        Assert.Equal("Missing field Amount", UIStrings.SStr(S.str_FieldMissing, "Amount"))
         ' No parameters: the markers stay.
-        Assert.Equal("Field %s missing", UIStrings.SStr(S.str_FieldMissing))
+        Assert.Equal("Missing field %s", UIStrings.SStr(S.str_FieldMissing))
         ' Fewer parameters than markers: the unfilled markers are dropped.
         Assert.Equal("PDImport invoices file (*X.txt)|*.txt", UIStrings.SStr(S.str52FileMask, "X"))
         ' More parameters than markers: the extra ones are appended.
-        Assert.Equal("Field A missingB", UIStrings.SStr(S.str_FieldMissing, "A", "B"))
+        Assert.Equal("Missing field AB", UIStrings.SStr(S.str_FieldMissing, "A", "B"))
     End Sub
 
     <Fact>
