@@ -40,8 +40,12 @@ Namespace Mellaria.SAF.ServFunctions
         End Function
 
         Public Function GetEmployeeID(SAFConnect As ISAFConnect) As Integer
-            Dim employee As ISAFObject = SAFConnect.Parent.InitObject("EREmployee", "", "IDSAFUser = " & SAFConnect.UserID)
-            Return If(employee.EOF, 0, CInt(employee.Field("ID")))
+            Dim employee As ISAFObject = SAFConnect.Parent.InitObject("EREmployee")
+            While Not employee.EOF
+                If Convert.ToString(employee.Field("IDSAFUser")) = CStr(SAFConnect.UserID) Then Return CInt(employee.Field("ID"))
+                employee.NextRec()
+            End While
+            Return 0
         End Function
 
     End Module
