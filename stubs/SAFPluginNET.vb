@@ -6,7 +6,6 @@ Imports Mellaria.SAF.SAFTypeLibNET
 Namespace Mellaria.SAF.SAFPluginNET
 
     Public Enum SAFPluginTypeEnum
-        SAFPluginImport = 1
         SAFPluginExport = 2
     End Enum
 

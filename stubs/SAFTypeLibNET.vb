@@ -43,7 +43,6 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
     Public Enum SAFMsgBoxResult
         safOK = 1
-        safCancel = 2
         safYES = 6
         safNo = 7
     End Enum

@@ -30,7 +30,7 @@ Public Class TestHost
         End Using
     End Sub
 
-    Public Shared Sub SetOption(server As SQLiteServer, Section As String, Name As String, Value As String)
+    Private Shared Sub SetOption(server As SQLiteServer, Section As String, Name As String, Value As String)
         server.Execute("INSERT INTO UserOption (IDSAFUser, Section, Name, Value) VALUES (1, @p0, @p1, @p2)", Section, Name, Value)
     End Sub
 
