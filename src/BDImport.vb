@@ -112,6 +112,8 @@ Public Class BDImport
 
         On Error GoTo Err_Out
         mSAFConnect = SAFConnect
+        ' The instance may import several files: only a .dbf file reads through ADO.
+        mUseADO = False
 
         If mSAFConnect Is Nothing Then
             Return Nothing
@@ -754,7 +756,7 @@ Lock1:
                 .Field("IDGRDocType") = mDocTypeID
                 .Field("IDGRDocSeries") = mDocSeriesID
                 .Field("SourceDocNo") = mDocNo
-                .Field("DocDate") = mDealDate
+                .Field("DocDate") = mDocDate
                 .Field("DealDate") = mDealDate
                 .Field("Explanation") = mDescription
                 .Update()
@@ -766,6 +768,10 @@ Lock1:
 
                 Else
                     SaveRecord = Convert.ToString(.Attributes(ISAFObjectAttributeEnum.AS_ATTR_ERRORSTR))
+                    ' The next row of this document tries the header again instead of writing
+                    ' under the one that failed.
+                    mLastDocStr = ""
+                    .Execute("EnableLogging", Nothing, 0)
                     GoTo CheckFirstScan
                 End If
                 .Execute("EnableLogging", Nothing, 0)
@@ -940,6 +946,7 @@ Lock1_1:
                 ", " & If(WorkerID = 0, "NULL", CStr(WorkerID)) & ", " & If(RAccountID = 0, "NULL", CStr(RAccountID)) & ", " & If(ProjectID = 0, "NULL", CStr(ProjectID)) & ", " & If(RDepartmentID = 0, "NULL", CStr(RDepartmentID)) & strValues & " FROM GRArticle A WHERE A.ID=" & ArtID
         End If
         bExecuted = mSAFConnect.ExecuteSQL(strSQL, AS_SQL_NOLOG)
+        If Not bExecuted Then GoTo CheckFirstScan
         SaveRecord = "OK!"
         Exit Function
 

@@ -349,7 +349,7 @@ FirstScan:
                             .Field("IDGRDocType") = mDocTypeID
                             .Field("IDGRDocSeries") = mDocSeriesID
                             .Field("SourceDocNo") = mDocNo
-                            .Field("DocDate") = mDealDate
+                            .Field("DocDate") = mDocDate
                             .Field("DealDate") = mDealDate
                             .Field("Explanation") = mDescription
                             ' The header fields of ProjMap take the IDs of the document's first row.

@@ -1349,6 +1349,10 @@ SaveRec1:
                     End If
                 Else
                     SaveRecord = Convert.ToString(.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.saDefaultMsg))
+                    ' The next row of this invoice tries the header again instead of writing
+                    ' under the one that failed.
+                    mLastDocStr = ""
+                    .Execute("EnableLogging", Nothing, 0)
                     GoTo CheckRowData_Err
                 End If
                 .Execute("EnableLogging", Nothing, 0)
@@ -1739,9 +1743,10 @@ SkipCheck:
             ' mInvoice must be open on the current invoice when this runs. mRTaxAmount is not read
             ' from the file, so the row tax amount written here is 0.
             sSQL = "INSERT INTO " & mDocName & "Row (Quantity, BaseQuantity,Amount,TaxAmount, Name, ArticleType, IDGRTax, IDGRArticle, IDGRUnit, IDBRAccount, ID" & mDocName & ", IDGRDepartment, IDGRCompany" & sRetailCols & ", IDDRStore, IDGRProject, IDWorker, IDGARegister1, IDGARegister2, IDGARegister3, IDGARegister4, IDGARegister5, IDGBRegister1, IDGBRegister2, IDGBRegister3, IDGBRegister4, IDGBRegister5) " & _
-            "SELECT " & SQLDouble(mQuantity) & ", " & SQLDouble(BaseUnit) & ", " & SQLDouble(mAmount) & ", " & SQLDouble(mRTaxAmount) & ", A.Name, A.ArticleType, " & If(IDGRTax = 0, "NULL", CStr(IDGRTax)) & ", A.ID, A.IDGRUnit, " & If(IDBRAccount = 0, "NULL", CStr(IDBRAccount)) & ", " & mInvoice.Field("ID") & ", " & If(IDGRDepartment = 0, "NULL", CStr(IDGRDepartment)) & ", " & IDCompany & sPar & ", " & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ", " & If(IDGRProject = 0, "NULL", CStr(IDGRProject)) & ", " & If(IDWorker = 0, "NULL", CStr(IDWorker)) & ", " & If(IDGARegister1 = 0, "NULL", CStr(IDGARegister1)) & ", " & If(IDGARegister2 = 0, "NULL", CStr(IDGARegister2)) & ", " & If(IDGARegister3 = 0, "NULL", CStr(IDGARegister3)) & ", " & If(IDGARegister4 = 0, "NULL", CStr(IDGARegister4)) & ", " & If(IDGARegister5 = 0, "NULL", CStr(IDGARegister5)) & ", " & If(IDGBRegister1 = 0, "NULL", CStr(IDGBRegister1)) & ", " & If(IDGBRegister2 = 0, "NULL", CStr(IDGBRegister2)) & ", " & If(IDGBRegister3 = 0, "NULL", CStr(IDGBRegister3)) & ", " & If(IDGBRegister4 = 0, "NULL", CStr(IDGBRegister4)) & ", " & If(IDGBRegister5 = 0, "NULL", CStr(IDGBRegister5)) & " FROM GRArticle A WHERE A.ID=" & IDGRArticle
+            "SELECT " & SQLDouble(mQuantity) & ", " & SQLDouble(BaseUnit) & ", " & SQLDouble(mAmount) & ", " & SQLDouble(mRTaxAmount) & ", A.Name, A.ArticleType, " & If(IDGRTax = 0, "NULL", CStr(IDGRTax)) & ", A.ID, A.IDGRUnit, " & If(IDBRAccount = 0, "NULL", CStr(IDBRAccount)) & ", " & mInvoice.Field("ID") & ", " & If(IDGRDepartment = 0, "NULL", CStr(IDGRDepartment)) & ", " & mInvoice.Field("IDGRCompany") & sPar & ", " & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ", " & If(IDGRProject = 0, "NULL", CStr(IDGRProject)) & ", " & If(IDWorker = 0, "NULL", CStr(IDWorker)) & ", " & If(IDGARegister1 = 0, "NULL", CStr(IDGARegister1)) & ", " & If(IDGARegister2 = 0, "NULL", CStr(IDGARegister2)) & ", " & If(IDGARegister3 = 0, "NULL", CStr(IDGARegister3)) & ", " & If(IDGARegister4 = 0, "NULL", CStr(IDGARegister4)) & ", " & If(IDGARegister5 = 0, "NULL", CStr(IDGARegister5)) & ", " & If(IDGBRegister1 = 0, "NULL", CStr(IDGBRegister1)) & ", " & If(IDGBRegister2 = 0, "NULL", CStr(IDGBRegister2)) & ", " & If(IDGBRegister3 = 0, "NULL", CStr(IDGBRegister3)) & ", " & If(IDGBRegister4 = 0, "NULL", CStr(IDGBRegister4)) & ", " & If(IDGBRegister5 = 0, "NULL", CStr(IDGBRegister5)) & " FROM GRArticle A WHERE A.ID=" & IDGRArticle
 
             bOK = mSAFConnect.ExecuteSQL(sSQL, 5)
+            If Not bOK Then GoTo CheckRowData_Err
             Return "OK!"
         End If
         Return "FirstScanOK!"

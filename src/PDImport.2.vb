@@ -37,6 +37,8 @@ Partial Public Class PDImport
         On Error GoTo ExitPoint
 
         mSAFConnect = SAFConnect
+        ' The instance may import several files: only a .dbf or .accdb file reads through ADO.
+        mUseADO = False : bUseAccDB = False
 
         If mSAFConnect Is Nothing Then
             Exit Function

@@ -951,12 +951,10 @@ PayerDone:
                 ' add to.
                 mInvoice = mSAFConnect.Parent.InitObject(mDocName, "", "0=1", "", eSAFEditRecordSet)
             End If
-            ' This line runs only when no duplicate was found. Every duplicate branch jumps
-            ' past it, so in those cases mPartnerID keeps the 0 set at the start of this
-            ' header.
-            mPartnerID = lPayerID
 
 InsertInvoice:
+            ' The rows of the new invoice, also one added beside a duplicate, take its customer.
+            mPartnerID = lCompanyID
             With mInvoice
                 ' The object's own logging is switched off during the insert. Below, an entry
                 ' marked From: PDIMPORT is written when auditing of adds is on for this
@@ -1094,6 +1092,7 @@ InsertInvoice:
                     ' booking are then deleted instead of finalized.
                     bErrorOccured = True
                     SaveRecord = Convert.ToString(.Attributes(eSAFObjectInvalidReason Or eSAFObjectColumnNames))
+                    .Execute("EnableLogging", Nothing, 0)
                     GoTo CleanUp
                 End If
                 .Execute("EnableLogging", Nothing, 0)
@@ -1141,6 +1140,7 @@ INSERTBDBOOKINGO:
                             ' The same error rule as for the invoice applies: at the next
                             ' header change both documents are deleted.
                             SaveRecord = Convert.ToString(.Attributes(eSAFObjectInvalidReason Or eSAFObjectColumnNames))
+                            .Execute("EnableLogging", Nothing, 0)
                             GoTo CleanUp
                         End If
                         .Execute("EnableLogging", Nothing, 0)
@@ -1834,11 +1834,10 @@ CONTINUE_ROWS:
 
             If Not bExec Then
                 ' A failure sets the flag that makes the next header change delete the invoice
-                ' and its booking.
+                ' and its booking, even when later rows of the invoice are written.
                 bErrorOccured = True
                 GoTo CleanUp
             End If
-            bErrorOccured = False
         End If
         ' Booking row: the debit side takes RealKonto and RealKoht, and the credit side takes
         ' the row account and department. Project, store and the five GARegister IDs go on

@@ -25,15 +25,17 @@ Public Class ImportTests
     Public Sub PDImportWritesPurchaseInvoicesFromCsv()
         Using host As New TestHost
             host.Execute("INSERT INTO GRCurrency (Code, IsBase) VALUES ('EUR', 1)")
+            ' P-1 is paid by P001: the invoice's partner is the payer, its rows keep the supplier S001.
             Dim file As String = host.WriteFile("XO01.csv",
-                "Yksus;DokNr;VormKuup;Artikkel;Kogus;Summa",
-                "S001;P-1;15.01.2024;ART1;2;10.50",
-                "S001;P-1;15.01.2024;ART2;1;5.25",
-                "S002;P-2;16.01.2024;ART1;3;15.75")
+                "Yksus;DokNr;VormKuup;Artikkel;Kogus;Summa;Partner",
+                "S001;P-1;15.01.2024;ART1;2;10.50;P001",
+                "S001;P-1;15.01.2024;ART2;1;5.25;P001",
+                "S002;P-2;16.01.2024;ART1;3;15.75;")
             host.Run("PDImport", file, "y" & vbLf)
             Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM PDInvoice"))
             Assert.Equal(0L, host.Scalar("SELECT COUNT(*) FROM SDInvoice"))
             Assert.Equal(31.5, host.Scalar("SELECT SUM(Amount) FROM PDInvoiceRow"))
+            Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM PDInvoiceRow R JOIN PDInvoice I ON I.ID = R.IDPDInvoice JOIN GRCompany C ON C.ID = R.IDGRCompany JOIN GRCompany P ON P.ID = I.IDPartner WHERE C.Code = 'S001' AND P.Code = 'P001' AND I.IDGRCompany = C.ID"))
             Assert.Contains("Row:4 OK!", host.Shown)
             Assert.Contains("Added GRCompany: S002", IO.File.ReadAllText(host.FilePath("XO01.err")))
             Assert.True(IO.File.Exists(file & ".old"))
@@ -102,16 +104,16 @@ Public Class ImportTests
             host.Execute("INSERT INTO BRAccount (Code) VALUES ('1210'), ('4000')")
             ' BDImport reads Summa as it stands (no "." to ","): the Estonian host's file has decimal commas.
             Dim file As String = host.WriteFile("XM03.txt",
-                "Yksus;DokNr;VormKuup;Konto;Artikkel;ArtKonto;ArtKoht;Summa;Vali",
-                "D1;B-1;15.01.2024;1210;ART1;4000;D2;10,50;First",
-                "D1;B-1;15.01.2024;1210;ART2;4000;D2;5,25;First",
-                "D1;B-2;16.01.2024;1210;ART1;4000;D2;15,75;Second")
+                "Yksus;DokNr;VormKuup;Konto;Artikkel;ArtKonto;ArtKoht;Summa;Vali;Kuupaev",
+                "D1;B-1;15.01.2024;1210;ART1;4000;D2;10,50;First;",
+                "D1;B-1;15.01.2024;1210;ART2;4000;D2;5,25;First;",
+                "D1;B-2;16.01.2024;1210;ART1;4000;D2;15,75;Second;14.01.2024")
             host.Run("BDImport", file, "y" & vbLf)
             Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM BDBookingO"))
             Assert.Equal(31.5, host.Scalar("SELECT SUM(Amount) FROM BDBookingORow"))
             ' Type M: Konto and Yksus on the debit side, ArtKonto and ArtKoht on the credit side.
             Assert.Equal(3L, host.Scalar("SELECT COUNT(*) FROM BDBookingORow R JOIN BRAccount D ON D.ID = R.IDD_Account JOIN BRAccount C ON C.ID = R.IDC_Account JOIN GRDepartment DD ON DD.ID = R.IDD_GRDepartment JOIN GRDepartment CD ON CD.ID = R.IDC_GRDepartment WHERE D.Code = '1210' AND C.Code = '4000' AND DD.Code = 'D1' AND CD.Code = 'D2'"))
-            Assert.Equal("Second", host.Scalar("SELECT Explanation FROM BDBookingO WHERE SourceDocNo = 'B-2' AND DealDate = '2024-01-16'"))
+            Assert.Equal("Second", host.Scalar("SELECT Explanation FROM BDBookingO WHERE SourceDocNo = 'B-2' AND DocDate = '2024-01-16' AND DealDate = '2024-01-14'"))
             Assert.Contains("Row:4 OK!", host.Shown)
             Assert.Contains("Added GRArticle: ART2", IO.File.ReadAllText(host.FilePath("XM03.err")))
             Assert.True(IO.File.Exists(file & ".old"))

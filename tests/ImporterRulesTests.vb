@@ -1,5 +1,8 @@
 Imports System.IO
 Imports System.Text.RegularExpressions
+Imports Mellaria.SAF.SAFPDImportNET
+Imports Mellaria.SAF.SAFPluginNET
+Imports Mellaria.SAF.SAFTypeLibNET
 Imports Xunit
 
 ''' <summary>
@@ -46,7 +49,11 @@ Public Class ImporterRulesTests
                 "C001;INV-5;15.01.2024;;1;10.00",
                 "C001;INV-6;15.01.2024;ART1;0;0",
                 "C001;INV-7;15.01.2024;ART1;1",
+                "C001;INV-8;15.01.2024;ART1;1;7.00",
+                "C001;INV-8;15.01.2024;ART2;1;3.00",
                 "")
+            ' The database refuses INV-8's first row, so INV-8 is deleted although its second row was written.
+            host.Execute("CREATE TRIGGER RejectRow BEFORE INSERT ON SDInvoiceRow WHEN NEW.Amount = 7 BEGIN SELECT RAISE(ABORT, 'rejected'); END")
             host.Run("PDImport", file)
             ' Row checks alone ask nothing: the second pass runs at once.
             Assert.DoesNotContain("Ignore errors", host.Output)
@@ -54,12 +61,12 @@ Public Class ImporterRulesTests
             For Each expected As String In {"Row:2 OK!", "Row:3 Document date is missing or represented in wrong format!",
                                             "Row:4 Document number is empty!", "Row:5 Customer code is empty!",
                                             "Row:6 Article code is empty!", "Row:7 Quantity and amount are empty!",
-                                            "Row:8 Invalid fields count!"}
+                                            "Row:8 Invalid fields count!", "Row:9 Error on inserting record!"}
                 Assert.Contains(expected, host.Shown)
                 Assert.Contains(expected, log)
             Next
             ' The empty last row is passed over without a line.
-            Assert.DoesNotContain("Row:9", host.Shown)
+            Assert.DoesNotContain("Row:11", host.Shown)
             Assert.Equal(1L, Count(host, "SELECT COUNT(*) FROM SDInvoice"))
             Assert.Equal(1L, Count(host, "SELECT COUNT(*) FROM SDInvoiceRow"))
             Assert.True(IO.File.Exists(file & ".old"))
@@ -129,6 +136,8 @@ Public Class ImporterRulesTests
             Assert.Contains("Action [Add]:", host.Output)
             Assert.Equal(7L, Count(host, "SELECT COUNT(*) FROM SDInvoice"))
             Assert.Equal(8L, Count(host, "SELECT COUNT(*) FROM SDInvoiceRow"))
+            ' Every row, also a later row and a row of an added duplicate, carries its invoice's company.
+            Assert.Equal(0L, Count(host, "SELECT COUNT(*) FROM SDInvoiceRow R JOIN SDInvoice I ON I.ID = R.IDSDInvoice WHERE R.IDGRCompany IS NOT I.IDGRCompany"))
             Assert.Equal(1L, Count(host, "SELECT COUNT(*) FROM SDInvoice WHERE SourceDocNo LIKE '%1'"))
             Assert.Equal(2, Occurrences(host.Shown, "Skipped"))
 
@@ -192,11 +201,14 @@ Public Class ImporterRulesTests
                 Pd52Row("C001", "15.01.24", "15.01.24", "", "10.00", "ART1", "1"),
                 Pd52Row("", "15.01.24", "15.01.24", "D4", "10.00", "ART1", "1"),
                 Pd52Row("C001", "15.01.24", "15.01.24", "D5", "10.00", "", "1"),
-                Pd52Row("C001", "15.01.24", "15.01.24", "D6", "0", "ART1", "0"))
+                Pd52Row("C001", "15.01.24", "15.01.24", "D6", "0", "ART1", "0"),
+                Pd52Row("C001", "15.01.24", "15.01.24", "D1", "7.00", "ART2", "1"))
+            host.Execute("CREATE TRIGGER RejectRow BEFORE INSERT ON SDInvoiceRow WHEN NEW.Amount = 7 BEGIN SELECT RAISE(ABORT, 'rejected'); END")
             host.Run("PD52Import", file)
             For Each expected As String In {"Row:1 OK!", "Row:2 Document date is missing or represented in wrong format!",
                                             "Row:3 Document number is empty!", "Row:4 Customer code is empty!",
-                                            "Row:5 Article code is empty!", "Row:6 Quantity and amount are empty!"}
+                                            "Row:5 Article code is empty!", "Row:6 Quantity and amount are empty!",
+                                            "Row:7 Error on inserting record!"}
                 Assert.Contains(expected, host.Shown)
             Next
             Assert.Contains("Row:6 Quantity", IO.File.ReadAllText(host.FilePath("AM000001.err")))
@@ -216,11 +228,14 @@ Public Class ImporterRulesTests
                 ";15.01.2024;ART1;10,5",
                 "B-4;15.01.2024;;10,5",
                 "B-5;15.01.2024;ART1;0",
-                "B-6;15.01.2024;ART1")
+                "B-6;15.01.2024;ART1",
+                "B-1;15.01.2024;ART2;7")
+            host.Execute("CREATE TRIGGER RejectRow BEFORE INSERT ON BDBookingORow WHEN NEW.Amount = 7 BEGIN SELECT RAISE(ABORT, 'rejected'); END")
             host.Run("BDImport", file)
             For Each expected As String In {"Row:2 OK!", "Row:3 Document date is missing or represented in wrong format!",
                                             "Row:4 Document number is empty!", "Row:5 Article code is empty!",
-                                            "Row:6 Amount is empty!", "Row:7 Invalid fields count!"}
+                                            "Row:6 Amount is empty!", "Row:7 Invalid fields count!",
+                                            "Row:8 Error on inserting record!"}
                 Assert.Contains(expected, host.Shown)
             Next
             Assert.Contains("Row:7 Invalid", IO.File.ReadAllText(host.FilePath("XM01.err")))
@@ -247,6 +262,23 @@ Public Class ImporterRulesTests
             Assert.Contains("Row:2 Missing BRAccount: 9999", host.Shown)
             Assert.Contains("Row:3 OK!", host.Shown)
             Assert.Equal(5.0, host.Scalar("SELECT SUM(Amount) FROM BDBookingORow"))
+            Assert.True(IO.File.Exists(file & ".old"))
+        End Using
+    End Sub
+
+    ''' <summary>The host may keep one importer for several files: a failed OleDb file leaves no trace on the next text file.</summary>
+    <Theory>
+    <InlineData("BDImport", "XM06.dbf")>
+    <InlineData("PDImport", "XM05.accdb")>
+    Public Sub ATextFileAfterAnOleDbFileOnTheSameImporter(Importer As String, Name As String)
+        Using host As TestHost = NewHost()
+            Dim plugin As ISAFImportExportNET = CType(New DefaultPlugin, ISAFPluginNET).CreatePlugin(Importer, SAFLanguageEnum.SAFEnglish)
+            plugin.Callback = New Example.ConsoleCallback
+            host.Run(Importer, host.WriteFile(Name, ""), Plugin:=plugin)
+            Dim file As String = host.WriteFile("XM01.txt", "Yksus;DokNr;VormKuup;Artikkel;Kogus;Summa", "C001;B-1;15.01.2024;ART1;1;10", "")
+            host.Run(Importer, file, "y" & vbLf, Plugin:=plugin)
+            Assert.Contains("Row:2 OK!", host.Shown)
+            Assert.Contains("Row:2 OK!", IO.File.ReadAllText(host.FilePath("XM01.err")))
             Assert.True(IO.File.Exists(file & ".old"))
         End Using
     End Sub

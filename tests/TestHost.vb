@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Windows.Forms
+Imports Mellaria.SAF.SAFPluginNET
 Imports Mellaria.SAF.SAFServer
 Imports Xunit
 
@@ -61,8 +62,8 @@ Public Class TestHost
         Return FilePath(Name)
     End Function
 
-    ''' <summary>Runs the start with the importer on the file; Answers are typed in as lines.</summary>
-    Public Function Run(Importer As String, FileName As String, Optional Answers As String = "", Optional Language As String = "English") As Integer
+    ''' <summary>Runs the start with the importer on the file, or the file on Plugin as the host hands it over; Answers are typed in as lines.</summary>
+    Public Function Run(Importer As String, FileName As String, Optional Answers As String = "", Optional Language As String = "English", Optional Plugin As ISAFImportExportNET = Nothing) As Integer
         Dim closer As New Timer With {.Interval = 200}
         AddHandler closer.Tick, Sub()
                                     For Each form As Form In Application.OpenForms.Cast(Of Form).ToList()
@@ -76,7 +77,11 @@ Public Class TestHost
         Console.SetIn(New StringReader(Answers))
         Console.SetOut(output)
         Try
-            Return Example.Program.Main({DatabaseFile, Importer, FileName, Language})
+            If Plugin Is Nothing Then Return Example.Program.Main({DatabaseFile, Importer, FileName, Language})
+            Using server As New SQLiteServer(DatabaseFile)
+                Plugin.ImportData(New SQLiteConnect(server, 1), FileName.Replace("/"c, "\"c))
+            End Using
+            Return 0
         Finally
             Console.SetIn(oldIn)
             Console.SetOut(oldOut)
