@@ -997,7 +997,7 @@ CheckFirstScan:
     ''' The code caches are created once per instance, so IDs found in one import are reused by
     ''' later imports on the same instance.
     ''' </summary>
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mProperties = VB6Helper.VB6Helper.CreateParams()
         Call set_ParamsValue(mProperties, New String() {"NeedLicense"}, SAFServerAttributeEnum.AS_ATTR_REQUIRED Or SAFServerAttributeEnum.AS_ATTR_AUTOUPDATE Or SAFServerAttributeEnum.AS_ATTR_VISIBLE Or SAFServerAttributeEnum.AS_ATTR_DONOTADD)
         gArticleIDColl = New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
@@ -1007,9 +1007,9 @@ CheckFirstScan:
         gProjectIDColl = New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
     End Sub
     Public Sub New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mProperties = Nothing
     End Sub
 

@@ -12,7 +12,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
 Public Class DefaultPlugin
 	Implements Mellaria.SAF.SAFPluginNET.ISAFPluginNET
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
 
         ' Strings load on construction so the UIStrings.SStr calls made by the created importers
         ' return text.
@@ -21,7 +21,7 @@ Public Class DefaultPlugin
 
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
     ''' <summary>

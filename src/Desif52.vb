@@ -50,7 +50,7 @@ Public Class Desif52
         End Set
     End Property
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
 
         ' The constructor creates the params object, so the Properties getter never returns
         ' Nothing before the host sets it.
@@ -59,10 +59,10 @@ Public Class Desif52
 
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mProperties = Nothing
     End Sub
 

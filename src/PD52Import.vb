@@ -153,7 +153,7 @@ Public Class PD52Import
     ''' The lookup caches are rebuilt on each construction. They compare codes without regard to
     ''' case.
     ''' </summary>
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mProperties = CreateParams()
         ParamsValue(mProperties, New String() {"NeedLicense"}) = SAFTypeLibNET.SAFServerAttributeEnum.saAllowNonProtectedAccess Or SAFTypeLibNET.SAFServerAttributeEnum.saAllowProtectedAccess Or SAFTypeLibNET.SAFServerAttributeEnum.saAllowPrinting
 
@@ -181,10 +181,10 @@ Public Class PD52Import
     End Sub
 
     Public Sub New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mProperties = Nothing
     End Sub
 

@@ -54,7 +54,7 @@ Partial Public Class PDImport
         End Set
     End Property
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mProperties = VB6Helper.VB6Helper.CreateParams()
         ' NeedLicense combines two server attribute flags with a bitwise Or. It is written into
         ' the parameter object created just above. It must be set before the host reads
@@ -105,7 +105,7 @@ Partial Public Class PDImport
         ' The setup runs on every construction and assigns fresh global tables. A second instance
         ' therefore discards every ID cached by the first, and the two cannot share cached
         ' lookups.
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
     ''' <summary>
@@ -114,11 +114,11 @@ Partial Public Class PDImport
     ''' in fields are not closed here.
     ''' </summary>
     Protected Overrides Sub Finalize()
-        Class_Terminate_Renamed()
+        Class_Terminate()
         MyBase.Finalize()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mProperties = Nothing
     End Sub
 

@@ -18,10 +18,10 @@ Public Class RulesTests
     ''' <summary>Sets the globals as ImportData does.</summary>
     Private Sub Connect(server As SQLiteServer)
         UseLanguage(SAFLanguageEnum.SAFEnglish)
-        Globals_Renamed.mSAFConnect = New SQLiteConnect(server, 1)
-        Globals_Renamed.mSAFServer = Globals_Renamed.mSAFConnect.Parent
-        Globals_Renamed.mLogCol = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        Globals_Renamed.mDefaultIDGRUnit = CInt(server.InitObject("Select ID from GRUnit where Code='tk'").Field("ID"))
+        Globals.mSAFConnect = New SQLiteConnect(server, 1)
+        Globals.mSAFServer = Globals.mSAFConnect.Parent
+        Globals.mLogCol = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Globals.mDefaultIDGRUnit = CInt(server.InitObject("Select ID from GRUnit where Code='tk'").Field("ID"))
     End Sub
 
     Private Shared Function NewID(server As SQLiteServer, SQL As String) As Integer
@@ -70,12 +70,12 @@ Public Class RulesTests
 
     <Fact>
     Public Sub FieldToTextCleansFileValues()
-        Assert.Equal("", Globals_Renamed.FieldToText(Nothing))
-        Assert.Equal("", Globals_Renamed.FieldToText(DBNull.Value))
-        Assert.Equal("", Globals_Renamed.FieldToText("0"))
-        Assert.Equal("ABC", Globals_Renamed.FieldToText("  ""ABC"" "))
-        Assert.Equal(" A ", Globals_Renamed.FieldToText(""" A """))
-        Assert.Equal("""""", Globals_Renamed.FieldToText(""""""))
+        Assert.Equal("", Globals.FieldToText(Nothing))
+        Assert.Equal("", Globals.FieldToText(DBNull.Value))
+        Assert.Equal("", Globals.FieldToText("0"))
+        Assert.Equal("ABC", Globals.FieldToText("  ""ABC"" "))
+        Assert.Equal(" A ", Globals.FieldToText(""" A """))
+        Assert.Equal("""""", Globals.FieldToText(""""""))
     End Sub
 
     <Fact>
@@ -83,18 +83,18 @@ Public Class RulesTests
         Using host As New TestHost, server As New SQLiteServer(host.DatabaseFile)
             Connect(server)
             Dim c1 As Integer = NewID(server, "INSERT INTO GRCompany (Code, Name) VALUES ('C1', 'One')")
-            Assert.Equal(c1, Globals_Renamed.GetRegisterID("GRCompany", "C1"))
-            Assert.Equal(0, Globals_Renamed.GetRegisterID("GRCompany", "O'Neil", "Code", True))
+            Assert.Equal(c1, Globals.GetRegisterID("GRCompany", "C1"))
+            Assert.Equal(0, Globals.GetRegisterID("GRCompany", "O'Neil", "Code", True))
             ' An empty name variable is filled with the code, and the new entry takes it.
             Dim name As String = ""
-            Dim added As Integer = Globals_Renamed.GetRegisterID("GRCompany", "O'Neil", "Code", False, name)
+            Dim added As Integer = Globals.GetRegisterID("GRCompany", "O'Neil", "Code", False, name)
             Assert.Equal("O'Neil", name)
             Assert.Equal("O'Neil", host.Scalar("SELECT Name FROM GRCompany WHERE ID = " & added))
-            Assert.Contains("Added GRCompany: O'Neil", Globals_Renamed.mLogCol)
-            Assert.Equal(added, Globals_Renamed.GetRegisterID("GRCompany", "O'Neil"))
+            Assert.Contains("Added GRCompany: O'Neil", Globals.mLogCol)
+            Assert.Equal(added, Globals.GetRegisterID("GRCompany", "O'Neil"))
             Assert.Equal(2L, host.Scalar("SELECT COUNT(*) FROM GRCompany"))
             ' Another field name finds nothing.
-            Assert.Equal(0, Globals_Renamed.GetRegisterID("GRCompany", "C1", "DXCode"))
+            Assert.Equal(0, Globals.GetRegisterID("GRCompany", "C1", "DXCode"))
         End Using
     End Sub
 
@@ -102,7 +102,7 @@ Public Class RulesTests
     Public Sub GetRegisterIDByExportCode()
         Using host As New TestHost, server As New SQLiteServer(host.DatabaseFile)
             Connect(server)
-            Dim unit As Integer = Globals_Renamed.mDefaultIDGRUnit
+            Dim unit As Integer = Globals.mDefaultIDGRUnit
             Dim byExport As Integer = NewID(server, "INSERT INTO GRArticle (Code, ExportCode) VALUES ('A1', 'E1')")
             Dim byCode As Integer = NewID(server, "INSERT INTO GRArticle (Code) VALUES ('C2')")
             Dim byDX As Integer = NewID(server, "INSERT INTO GRArticle (Code, DXCode) VALUES ('A5', 'D5')")
@@ -111,28 +111,28 @@ Public Class RulesTests
             server.Execute("INSERT INTO GRArticle (Code) VALUES ('C4')")
             server.Execute("INSERT INTO GRArticle (Code, DXCode) VALUES ('A7', 'D7')")
 
-            Assert.Equal(byExport, Globals_Renamed.GetRegisterID("GRArticle", "E1", "ExportCode", True))
+            Assert.Equal(byExport, Globals.GetRegisterID("GRArticle", "E1", "ExportCode", True))
             ' With NotAdd, a match by Code or DXCode gets an empty ExportCode filled; a filled one is left and gives 0.
-            Assert.Equal(byCode, Globals_Renamed.GetRegisterID("GRArticle", "C2", "ExportCode", True))
+            Assert.Equal(byCode, Globals.GetRegisterID("GRArticle", "C2", "ExportCode", True))
             Assert.Equal("C2", host.Scalar("SELECT ExportCode FROM GRArticle WHERE ID = " & byCode))
-            Assert.Equal(byDX, Globals_Renamed.GetRegisterID("GRArticle", "D5", "ExportCode", True))
+            Assert.Equal(byDX, Globals.GetRegisterID("GRArticle", "D5", "ExportCode", True))
             Assert.Equal("D5", host.Scalar("SELECT ExportCode FROM GRArticle WHERE ID = " & byDX))
-            Assert.Equal(0, Globals_Renamed.GetRegisterID("GRArticle", "C3", "ExportCode", True))
-            Assert.Equal(0, Globals_Renamed.GetRegisterID("GRArticle", "D6", "ExportCode", True))
+            Assert.Equal(0, Globals.GetRegisterID("GRArticle", "C3", "ExportCode", True))
+            Assert.Equal(0, Globals.GetRegisterID("GRArticle", "D6", "ExportCode", True))
             Assert.Equal("X3X6", host.Scalar("SELECT group_concat(ExportCode, '') FROM GRArticle WHERE Code IN ('C3', 'A6')"))
-            Assert.Equal(0, Globals_Renamed.GetRegisterID("GRArticle", "N8", "ExportCode", True))
+            Assert.Equal(0, Globals.GetRegisterID("GRArticle", "N8", "ExportCode", True))
 
             ' With adding allowed, a match by Code or DXCode gives a new article with the _PDImport suffix.
             For Each value As String In {"C4", "D7"}
-                Dim id As Integer = Globals_Renamed.GetRegisterID("GRArticle", value, "ExportCode")
+                Dim id As Integer = Globals.GetRegisterID("GRArticle", value, "ExportCode")
                 Assert.Equal(value & "_PDImport|" & value & "_PDImport|" & value & "|B|" & unit,
                              host.Scalar("SELECT Code || '|' || Name || '|' || ExportCode || '|' || QuantityType || '|' || IDGRUnit FROM GRArticle WHERE ID = " & id))
-                Assert.Contains("Added GRArticle: " & value & "_PDImport", Globals_Renamed.mLogCol)
+                Assert.Contains("Added GRArticle: " & value & "_PDImport", Globals.mLogCol)
             Next
             ' No match at all: a new article under the code itself.
-            Dim n8 As Integer = Globals_Renamed.GetRegisterID("GRArticle", "N8", "ExportCode", False, "Nail")
+            Dim n8 As Integer = Globals.GetRegisterID("GRArticle", "N8", "ExportCode", False, "Nail")
             Assert.Equal("N8|Nail|N8|B|" & unit, host.Scalar("SELECT Code || '|' || Name || '|' || ExportCode || '|' || QuantityType || '|' || IDGRUnit FROM GRArticle WHERE ID = " & n8))
-            Assert.Contains("Added GRArticle: N8", Globals_Renamed.mLogCol)
+            Assert.Contains("Added GRArticle: N8", Globals.mLogCol)
         End Using
     End Sub
 
@@ -140,19 +140,19 @@ Public Class RulesTests
     Public Sub UnitRelationFollowsTheChainBothWays()
         Using host As New TestHost, server As New SQLiteServer(host.DatabaseFile)
             Connect(server)
-            Dim piece As Integer = Globals_Renamed.mDefaultIDGRUnit
+            Dim piece As Integer = Globals.mDefaultIDGRUnit
             Dim box As Integer = NewID(server, "INSERT INTO GRUnit (Code, IDFirst, Relation) VALUES ('box', " & piece & ", 12)")
             Dim pallet As Integer = NewID(server, "INSERT INTO GRUnit (Code, IDFirst, Relation) VALUES ('pallet', " & box & ", 10)")
             Dim kg As Integer = NewID(server, "INSERT INTO GRUnit (Code) VALUES ('kg')")
 
-            Assert.Equal(120.0, Globals_Renamed.GetUnitRelation(pallet, piece), 9)
-            Assert.Equal(1 / 12, Globals_Renamed.GetUnitRelation(piece, box), 9)
+            Assert.Equal(120.0, Globals.GetUnitRelation(pallet, piece), 9)
+            Assert.Equal(1 / 12, Globals.GetUnitRelation(piece, box), 9)
             ' Down through a child of the source.
-            Assert.Equal(1 / 120, Globals_Renamed.GetUnitRelation(piece, pallet), 9)
-            Assert.Equal(1.0, Globals_Renamed.GetUnitRelation(kg, pallet))
-            Assert.Equal(1.0, Globals_Renamed.GetUnitRelation(0, box))
-            Assert.Equal(360.0, Globals_Renamed.BaseQuantity(pallet, piece, 3.0), 9)
-            Assert.Equal(0.25, Globals_Renamed.BaseQuantity(piece, box, 3.0), 9)
+            Assert.Equal(1 / 120, Globals.GetUnitRelation(piece, pallet), 9)
+            Assert.Equal(1.0, Globals.GetUnitRelation(kg, pallet))
+            Assert.Equal(1.0, Globals.GetUnitRelation(0, box))
+            Assert.Equal(360.0, Globals.BaseQuantity(pallet, piece, 3.0), 9)
+            Assert.Equal(0.25, Globals.BaseQuantity(piece, box, 3.0), 9)
         End Using
     End Sub
 
@@ -163,11 +163,11 @@ Public Class RulesTests
             Dim term As Integer = NewID(server, "INSERT INTO GRTermPayment (Code) VALUES ('T30')")
             server.Execute("INSERT INTO GRTermPaymentRow (IDGRTermPayment, PromptTime, PenaltyPercent) VALUES (" & term & ", 30, 0.5), (" & term & ", 10, 0.1)")
             Dim prompt As Date = #1/1/2000#, penalty As Double = 9
-            Assert.False(Globals_Renamed.VTermPayment(term, #1/1/2024#, prompt, penalty))
+            Assert.False(Globals.VTermPayment(term, #1/1/2024#, prompt, penalty))
             Assert.Equal(#1/31/2024#, prompt)
             Assert.Equal(0.5, penalty)
             ' A term without rows leaves both as they were.
-            Assert.False(Globals_Renamed.VTermPayment(term + 1, #6/1/2024#, prompt, penalty))
+            Assert.False(Globals.VTermPayment(term + 1, #6/1/2024#, prompt, penalty))
             Assert.Equal(#1/31/2024#, prompt)
             Assert.Equal(0.5, penalty)
         End Using

@@ -3,7 +3,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.SAFParams
 Imports Mellaria.SAF.SAFServer.SAFServerFunctions.VB6Helper.VB6
 
-Friend Module Globals_Renamed
+Friend Module Globals
 
     Private mUnitNodes As Dictionary(Of Integer, Boolean)
 
