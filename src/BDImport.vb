@@ -130,7 +130,7 @@ Public Class BDImport
             AO = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='-'", "", "", "", SAFRecordSetType.AS_REC_FORWARD_INSERT)
         End If
         If AO.EOF Then
-            mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ErrUnit), 48, "", "", 0)
+            mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ErrUnit), SAFMsgBoxStyle.saExclamation, "", "", 0)
             GoTo Err_Out
         End If
         mDefaultIDGRUnit = AO.Field("ID")
@@ -290,9 +290,9 @@ FirsScan:
                 If Me.mStr <> "" Then
                     ' The list of unknown codes is put in front, so it heads the log.
                     LF = Me.mStr & vbCrLf & LF
-                    ' Only a return of 6 starts the writing pass. Any other answer goes to
+                    ' Only Yes starts the writing pass. Any other answer goes to
                     ' NextFile, so no document is written and the file keeps its name.
-                    If mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ErrLogQuestion) & vbCrLf & Me.mStr, 308, "", "", 0) = 6 Then 'Jätkata?
+                    If mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ErrLogQuestion) & vbCrLf & Me.mStr, SAFMsgBoxStyle.safYesNo Or SAFMsgBoxStyle.safExclamation Or SAFMsgBoxStyle.safDefaultButton2, "", "", 0) = SAFMsgBoxResult.safYES Then 'Jätkata?
 
                         bFirstScan = False
                         ' The second pass reads every row again from the start. The code caches
@@ -400,7 +400,7 @@ RestartSCan:
                 Next
                 If Me.mStr <> "" Then
                     LF = Me.mStr & vbCrLf & LF
-                    If mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ErrLogQuestion) & vbCrLf & Me.mStr, 308, "", "", 0) = 6 Then 'Jätkata?
+                    If mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ErrLogQuestion) & vbCrLf & Me.mStr, SAFMsgBoxStyle.safYesNo Or SAFMsgBoxStyle.safExclamation Or SAFMsgBoxStyle.safDefaultButton2, "", "", 0) = SAFMsgBoxResult.safYES Then 'Jätkata?
 
                         bFirstScan = False
                         GoTo RestartSCan
@@ -458,7 +458,7 @@ NextFile:
         If Trim(LF) = "" Then
             If Not mCallback Is Nothing Then
                 Call mCallback.Notify(124, AS_NOTIFY_STATUS_TEXT, " ", Nothing)
-                Call mCallback.MsgBox(124, SStr(UIStrings.safStrings.str_ErrNoCorrectRows), 0, "", "", 0)
+                Call mCallback.MsgBox(124, SStr(UIStrings.safStrings.str_ErrNoCorrectRows), SAFMsgBoxStyle.safOKOnly, "", "", 0)
             End If
 
         Else
@@ -471,7 +471,7 @@ NextFile:
             If Not mCallback Is Nothing And Not bFirstScan Then
                 Call mCallback.Notify(124, AS_NOTIFY_STATUS_TEXT, " ", Nothing)
 
-                Call mCallback.Notify(124, 0, "", Nothing)
+                Call mCallback.Notify(124, enuSAFNotifies.safGAUGETERMINATED, "", Nothing)
 
                 Dim Result As frmImpMessagesBase = New frmImpMessagesBase
                 ' The results dialog opens only after the writing pass.
@@ -495,7 +495,7 @@ Err_Out:
             errStream.Close()
             If Not mCallback Is Nothing Then
                 Call mCallback.Notify(124, AS_NOTIFY_STATUS_TEXT, " ", Nothing)
-                Call mCallback.MsgBox(124, mStr & vbCrLf & ErrDesc, 48, "", "", 0)
+                Call mCallback.MsgBox(124, mStr & vbCrLf & ErrDesc, SAFMsgBoxStyle.saExclamation, "", "", 0)
             End If
         End If
 CleanUp:
@@ -693,7 +693,7 @@ NotaInvoice:
                         Call set_ParamsValue(BDParams, New String() {"Action", "DefaultValue"}, SStr(UIStrings.safStrings.str_Skip))
 
                     End If
-                    bOK = mCallback.InputBox(1, BDParams, 1, SStr(UIStrings.safStrings.str_DocumentExists)) 'Dokument on juba olemas. Mida tehakse?
+                    bOK = mCallback.InputBox(1, BDParams, SAFMsgBoxStyle.saOKCancel, SStr(UIStrings.safStrings.str_DocumentExists)) 'Dokument on juba olemas. Mida tehakse?
                     If Not bOK Then
                         ' Cancel ends the whole import through the "Canceled" result in
                         ' ImportData.
@@ -761,8 +761,8 @@ Lock1:
                 .Field("Explanation") = mDescription
                 .Update()
                 If .IsValid Then
-                    ' A creation log entry is written only when GetAudit returns 8.
-                    If mSAFConnect.GetAudit(0, "Document", mDocName, 0, 8) = 8 Then
+                    ' A creation log entry is written only when GetAudit returns eSAFAuditAdd.
+                    If mSAFConnect.GetAudit(0, "Document", mDocName, 0, LogActionEnum.eSAFAuditAdd) = LogActionEnum.eSAFAuditAdd Then
                         mSAFConnect.WriteLog(AS_LOG_CREATE, mDocName, CInt(.Field("ID")), mDocName & " Added ID:" & CStr(.Field("ID")) & vbCrLf & "From: PDIMPORT", "", 0)
                     End If
 

@@ -177,7 +177,7 @@ Public Class Desif52
             ob = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='-'", "", "", "", SAFRecordSetType.AS_REC_FORWARD_INSERT)
         End If
         If ob.EOF Then
-            mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrUnit), 48, "", "", 0)
+            mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrUnit), SAFMsgBoxStyle.saExclamation, "", "", 0)
             GoTo Err_Out
         End If
         mDefaultIDGRUnit = ob.Field("ID")
@@ -366,8 +366,8 @@ FirstScan:
                             .Update()
                             If .IsValid Then
                                 mDocErr = ""
-                                ' A creation log entry is written only when GetAudit returns 8.
-                                If mSAFConnect.GetAudit(0, "Document", mDocName, 0, 8) = 8 Then
+                                ' A creation log entry is written only when GetAudit returns eSAFAuditAdd.
+                                If mSAFConnect.GetAudit(0, "Document", mDocName, 0, LogActionEnum.eSAFAuditAdd) = LogActionEnum.eSAFAuditAdd Then
                                     mSAFConnect.WriteLog(AS_LOG_CREATE, mDocName, CInt(.Field("ID")), mDocName & " Added ID:" & CStr(.Field("ID")) & vbCrLf & "From: PDIMPORT", "", 0)
                                 End If
                             Else
@@ -426,9 +426,9 @@ FirstScan:
             If mStr2 <> "" Then
                 ' The codes that could not be decoded head the log.
                 LF = mStr2
-                ' Only a return of 6 starts the writing pass. Any other answer goes to NextFile, so
+                ' Only Yes starts the writing pass. Any other answer goes to NextFile, so
                 ' nothing is written and the file keeps its name.
-                If mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrLogQuestion) & vbCrLf & mStr2, 308, "", "", 0) <> 6 Then
+                If mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrLogQuestion) & vbCrLf & mStr2, SAFMsgBoxStyle.safYesNo Or SAFMsgBoxStyle.safExclamation Or SAFMsgBoxStyle.safDefaultButton2, "", "", 0) <> SAFMsgBoxResult.safYES Then
                     GoTo NextFile
                 End If
             End If
@@ -454,7 +454,7 @@ NextFile:
         wStream.Close()
         If Not mCallback Is Nothing And Not bFirstScan Then
             Call mCallback.Notify(124, AS_NOTIFY_STATUS_TEXT, " ", Nothing)
-            Call mCallback.Notify(124, 0, "", Nothing)
+            Call mCallback.Notify(124, enuSAFNotifies.safGAUGETERMINATED, "", Nothing)
 
             ' The results window opens only after the writing pass.
             Dim Result As frmImpMessagesBase = New frmImpMessagesBase
@@ -475,7 +475,7 @@ Err_Out:
             errStream.Close()
             If Not mCallback Is Nothing Then
                 Call mCallback.Notify(124, AS_NOTIFY_STATUS_TEXT, " ", Nothing)
-                Call mCallback.MsgBox(124, mStr & vbCrLf & ErrDesc, 48, "", "", 0)
+                Call mCallback.MsgBox(124, mStr & vbCrLf & ErrDesc, SAFMsgBoxStyle.saExclamation, "", "", 0)
             End If
         End If
 CleanUp:

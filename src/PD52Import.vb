@@ -337,7 +337,7 @@ Public Class PD52Import
                     ' If the user confirms, the whole file runs again as the second pass. If not,
                     ' the run jumps to the log without creating any invoice, and the file is not
                     ' renamed.
-                    If mCallback.MsgBox(1, SStr(safStrings.str_ErrLogQuestion) & vbCrLf & mStr, 308, "", "", 0) = 6 Then
+                    If mCallback.MsgBox(1, SStr(safStrings.str_ErrLogQuestion) & vbCrLf & mStr, SAFTypeLibNET.SAFMsgBoxStyle.safYesNo Or SAFTypeLibNET.SAFMsgBoxStyle.safExclamation Or SAFTypeLibNET.SAFMsgBoxStyle.safDefaultButton2, "", "", 0) = SAFTypeLibNET.SAFMsgBoxResult.safYES Then
                         bFirstScan = False
                         Continue Do
                     Else
@@ -392,7 +392,7 @@ ImportFiles_Log:
         If Trim(logEntry) = "" Then
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.notifyText, " ", Nothing)
-                mCallback.MsgBox(124, SStr(safStrings.str_ErrNoCorrectRows), 0, "", "", 0)
+                mCallback.MsgBox(124, SStr(safStrings.str_ErrNoCorrectRows), SAFTypeLibNET.SAFMsgBoxStyle.safOKOnly, "", "", 0)
             End If
         Else
 
@@ -408,7 +408,7 @@ ImportFiles_Log:
             ' the log file is written.
             If Not mCallback Is Nothing And Not bFirstScan Then
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.notifyText, " ", Nothing)
-                mCallback.Notify(124, 0, "", Nothing)
+                mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.safGAUGETERMINATED, "", Nothing)
 
                 Dim f As New SAFCompNET.frmImpMessagesBase
                 f.Messages = logEntry
@@ -547,11 +547,11 @@ ImportFiles_Err2:
         mPartnerName = mPartner
         mPayer = mPartner
         mPayerName = mPartnerName
-        ' Dates are parsed in the current culture. An unparseable date gets a fixed fallback value
-        ' instead of raising.
-        mDealDate = If(IsDate(Mid(mFileRow, 5, 8)), CDate(Mid(mFileRow, 5, 8)), New Date(599264352000000000))
-        mSisKuup = If(IsDate(Mid(mFileRow, 13, 8)), CDate(Mid(mFileRow, 13, 8)), New Date(599264352000000000))
-        mDocDate = If(IsDate(Mid(mFileRow, 21, 8)), CDate(Mid(mFileRow, 21, 8)), New Date(599264352000000000))
+        ' Dates are parsed in the current culture. An unparseable date gets the zero date instead
+        ' of raising.
+        mDealDate = If(IsDate(Mid(mFileRow, 5, 8)), CDate(Mid(mFileRow, 5, 8)), Date.FromOADate(0))
+        mSisKuup = If(IsDate(Mid(mFileRow, 13, 8)), CDate(Mid(mFileRow, 13, 8)), Date.FromOADate(0))
+        mDocDate = If(IsDate(Mid(mFileRow, 21, 8)), CDate(Mid(mFileRow, 21, 8)), Date.FromOADate(0))
         mSTLLipp = FieldToText(Mid(mFileRow, 29, 1))
         mAccount = FieldToText(Mid(mFileRow, 30, 4))
         mAccountName = mAccount
@@ -563,7 +563,7 @@ ImportFiles_Err2:
 
         mDocNo = FieldToText(Mid(mFileRow, 46, 6))
         mTermPayment = FieldToText(Mid(mFileRow, 52, 5))
-        mPromptDate = If(IsDate(Mid(mFileRow, 57, 8)), CDate(Mid(mFileRow, 57, 8)), New Date(599264352000000000))
+        mPromptDate = If(IsDate(Mid(mFileRow, 57, 8)), CDate(Mid(mFileRow, 57, 8)), Date.FromOADate(0))
         mPenaltyPercent = Replace(Mid(mFileRow, 65, 6), ".", ",", 1, -1, vbTextCompare)
         mPriceList = FieldToText(Mid(mFileRow, 71, 10))
         mTellimLipp = FieldToText(Mid(mFileRow, 81, 1))
@@ -1344,7 +1344,7 @@ SaveRec1:
                 .Update()
                 ' An invalid invoice ends the row with the object's default message as its result.
                 If .IsValid Then
-                    If mSAFConnect.GetAudit(0, "Document", mDocName, 0, 8) = 8 Then
+                    If mSAFConnect.GetAudit(0, "Document", mDocName, 0, SAFTypeLibNET.LogActionEnum.eSAFAuditAdd) = SAFTypeLibNET.LogActionEnum.eSAFAuditAdd Then
                         mSAFConnect.WriteLog(SAFTypeLibNET.LogActionEnum.saAdd, mDocName, .Field("ID"), mDocName & " Added ID:" & .Field("ID") & vbCrLf & "From: PDIMPORT", "", 0)
                     End If
                 Else
@@ -1745,7 +1745,7 @@ SkipCheck:
             sSQL = "INSERT INTO " & mDocName & "Row (Quantity, BaseQuantity,Amount,TaxAmount, Name, ArticleType, IDGRTax, IDGRArticle, IDGRUnit, IDBRAccount, ID" & mDocName & ", IDGRDepartment, IDGRCompany" & sRetailCols & ", IDDRStore, IDGRProject, IDWorker, IDGARegister1, IDGARegister2, IDGARegister3, IDGARegister4, IDGARegister5, IDGBRegister1, IDGBRegister2, IDGBRegister3, IDGBRegister4, IDGBRegister5) " & _
             "SELECT " & SQLDouble(mQuantity) & ", " & SQLDouble(BaseUnit) & ", " & SQLDouble(mAmount) & ", " & SQLDouble(mRTaxAmount) & ", A.Name, A.ArticleType, " & If(IDGRTax = 0, "NULL", CStr(IDGRTax)) & ", A.ID, A.IDGRUnit, " & If(IDBRAccount = 0, "NULL", CStr(IDBRAccount)) & ", " & mInvoice.Field("ID") & ", " & If(IDGRDepartment = 0, "NULL", CStr(IDGRDepartment)) & ", " & mInvoice.Field("IDGRCompany") & sPar & ", " & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ", " & If(IDGRProject = 0, "NULL", CStr(IDGRProject)) & ", " & If(IDWorker = 0, "NULL", CStr(IDWorker)) & ", " & If(IDGARegister1 = 0, "NULL", CStr(IDGARegister1)) & ", " & If(IDGARegister2 = 0, "NULL", CStr(IDGARegister2)) & ", " & If(IDGARegister3 = 0, "NULL", CStr(IDGARegister3)) & ", " & If(IDGARegister4 = 0, "NULL", CStr(IDGARegister4)) & ", " & If(IDGARegister5 = 0, "NULL", CStr(IDGARegister5)) & ", " & If(IDGBRegister1 = 0, "NULL", CStr(IDGBRegister1)) & ", " & If(IDGBRegister2 = 0, "NULL", CStr(IDGBRegister2)) & ", " & If(IDGBRegister3 = 0, "NULL", CStr(IDGBRegister3)) & ", " & If(IDGBRegister4 = 0, "NULL", CStr(IDGBRegister4)) & ", " & If(IDGBRegister5 = 0, "NULL", CStr(IDGBRegister5)) & " FROM GRArticle A WHERE A.ID=" & IDGRArticle
 
-            bOK = mSAFConnect.ExecuteSQL(sSQL, 5)
+            bOK = mSAFConnect.ExecuteSQL(sSQL, SAFTypeLibNET.AS_SQL_NOLOG)
             If Not bOK Then GoTo CheckRowData_Err
             Return "OK!"
         End If
