@@ -130,13 +130,7 @@ Public Class PD52Import
 
     Private ReadOnly Property ISAFImportExportNET_ImportFileMask() As String Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.ImportFileMask
         Get
-            Dim sIF As String
-            Dim str(1) As Object
-
-            str(0) = ""
-            str(1) = ""
-            sIF = SStr(safStrings.str52FileMask, str)
-            ISAFImportExportNET_ImportFileMask = sIF
+            ISAFImportExportNET_ImportFileMask = SStr(safStrings.str52FileMask, "", "")
         End Get
     End Property
 
@@ -189,18 +183,18 @@ Public Class PD52Import
     End Sub
 
     Private Function ISAFImportExportNET_ImportData(ByVal SAFConnect As SAFTypeLibNET.ISAFConnect, ByVal FileName As String) As Object Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.ImportData
-        Dim ImportFiles As Boolean
-        Dim vbRet As Integer
+        Dim bImported As Boolean
+        Dim R As Integer
         Dim err_descr As String
         Dim vFileRows As String()
-        Dim continueScan As String
-        Dim logEntry As String
+        Dim sRowMessage As String
+        Dim sMessages As String
         Dim sErr As String = ""
         Dim j As Integer
         Dim OutputStream, ErrStream As StreamWriter
         Dim sp As SAFParamsTypeLib.ISAFParams
 
-        logEntry = ""
+        sMessages = ""
 
         On Error GoTo ImportFiles_Err
 
@@ -213,19 +207,19 @@ Public Class PD52Import
         ' The default unit is searched by SAFINDEX, then by code "tk", then by code "-". If none
         ' exists the run stops after the message. No log file is written because sErr is still
         ' empty.
-        Dim safg As SAFTypeLibNET.ISAFObject = mSAFConnect.Parent.InitObject("Select ID from GRUnit where SAFINDEX='SAFTk'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safSnapshot)
-        If safg.EOF Then
-            safg = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='tk'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safSnapshot)
+        Dim rsUnit As SAFTypeLibNET.ISAFObject = mSAFConnect.Parent.InitObject("Select ID from GRUnit where SAFINDEX='SAFTk'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safSnapshot)
+        If rsUnit.EOF Then
+            rsUnit = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='tk'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safSnapshot)
         End If
-        If safg.EOF Then
-            safg = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='-'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safSnapshot)
+        If rsUnit.EOF Then
+            rsUnit = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='-'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safSnapshot)
         End If
-        If safg.EOF Then
+        If rsUnit.EOF Then
             mCallback.MsgBox(1, SStr(safStrings.str_ErrUnit), SAFTypeLibNET.SAFMsgBoxStyle.saExclamation, "", "", 0)
             GoTo ImportFiles_Err
         End If
-        mDefaultIDGRUnit = safg("ID")
-        safg = Nothing
+        mDefaultIDGRUnit = rsUnit("ID")
+        rsUnit = Nothing
         ' mSAFServer must be set before scanning, because SaveRecord reads the article unit
         ' through it.
         mSAFServer = mSAFConnect.Parent
@@ -291,19 +285,19 @@ Public Class PD52Import
         ' The set ignores case, so a missing register hit by many rows is reported once.
         mLogCol = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Do
-            For vbRet = 0 To j
+            For R = 0 To j
                 ' Only trailing blanks are cut, so an empty partner field keeps the fixed columns
                 ' in place.
-                mFileRow = RTrim(vFileRows(vbRet))
+                mFileRow = RTrim(vFileRows(R))
 
-                continueScan = CheckRowData()
+                sRowMessage = CheckRowData()
                 ' Empty rows and rows that fail conversion return IncorrectInvoice and are skipped
                 ' in both passes without a log line.
-                If continueScan <> "IncorrectInvoice" Then
-                    If continueScan = "" Then
-                        continueScan = SaveRecord()
-                        If continueScan = "Canceled" Then
-                            logEntry &= vbCrLf & SStr(safStrings.str_Canceled)
+                If sRowMessage <> "IncorrectInvoice" Then
+                    If sRowMessage = "" Then
+                        sRowMessage = SaveRecord()
+                        If sRowMessage = "Canceled" Then
+                            sMessages &= vbCrLf & SStr(safStrings.str_Canceled)
                             GoTo ImportFiles_Log
                         End If
                     End If
@@ -312,7 +306,7 @@ Public Class PD52Import
                         ' The message is padded so that "Doc no:" starts at a fixed column. A
                         ' 10-character message gets 30 spaces; one of 39 characters or more gets a
                         ' single space.
-                        logEntry = If(Trim(logEntry) = "", "", logEntry & vbCrLf) & SStr(safStrings.str_row) & (vbRet + 1) & " " & continueScan & New String(" "c, 40 - If(Len(continueScan) < 40, Len(continueScan), 39)) & " Doc no: " & mDocNo & "   Date: " & mDocDate
+                        sMessages = If(Trim(sMessages) = "", "", sMessages & vbCrLf) & SStr(safStrings.str_row) & (R + 1) & " " & sRowMessage & New String(" "c, 40 - If(Len(sRowMessage) < 40, Len(sRowMessage), 39)) & " Doc no: " & mDocNo & "   Date: " & mDocDate
                     End If
                 End If
 
@@ -333,7 +327,7 @@ Public Class PD52Import
                     End If
                 Next
                 If mStr <> "" Then
-                    logEntry = mStr & vbCrLf & logEntry
+                    sMessages = mStr & vbCrLf & sMessages
                     ' If the user confirms, the whole file runs again as the second pass. If not,
                     ' the run jumps to the log without creating any invoice, and the file is not
                     ' renamed.
@@ -351,9 +345,9 @@ Public Class PD52Import
             End If
         Loop
         ' SaveRecord finalizes an invoice only when the next header starts, so the last invoice of
-        ' the file gets its AfterUpdate here. After a full For loop vbRet is j + 1.
+        ' the file gets its AfterUpdate here. After a full For loop R is j + 1.
         If Not bFirstScan Then
-            If vbRet >= j And (Not mInvoice Is Nothing) Then
+            If R >= j And (Not mInvoice Is Nothing) Then
                 If Not (mInvoice.EOF Or mInvoice.BOF) Then
                     sp = mSAFConnect.Parent.newISAFParams
                     ParamsValue(sp, New String() {"ID", "1"}) = mInvoice("ID")
@@ -367,7 +361,7 @@ Public Class PD52Import
 
         ' This flag is set only on a normal finish. Cancel, a declined confirmation, a stopped
         ' progress bar and errors all leave it False, and then the file is not renamed.
-        ImportFiles = True
+        bImported = True
 
 ImportFiles_Log:
         mStr = ""
@@ -380,16 +374,16 @@ ImportFiles_Log:
         If mStr <> "" Then
             ' The leading CRLF left by the first appended entry is removed.
             If Left(mStr, 2) = vbCrLf Then mStr = Mid(mStr, 3)
-            logEntry = mStr & vbCrLf & logEntry
+            sMessages = mStr & vbCrLf & sMessages
         End If
         ' sErr is handed the log so it is written here, then cleared below so the error block does
         ' not write the file a second time.
-        sErr = logEntry
+        sErr = sMessages
         err_descr = Err.Description
         On Error Resume Next
 
         ' An empty log means no row produced any result line, not even OK.
-        If Trim(logEntry) = "" Then
+        If Trim(sMessages) = "" Then
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.notifyText, " ", Nothing)
                 mCallback.MsgBox(124, SStr(safStrings.str_ErrNoCorrectRows), SAFTypeLibNET.SAFMsgBoxStyle.safOKOnly, "", "", 0)
@@ -411,7 +405,7 @@ ImportFiles_Log:
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.safGAUGETERMINATED, "", Nothing)
 
                 Dim f As New SAFCompNET.frmImpMessagesBase
-                f.Messages = logEntry
+                f.Messages = sMessages
                 f.ShowDialog()
                 f.Dispose()
                 f = Nothing
@@ -443,7 +437,7 @@ ImportFiles_Err2:
         sp = Nothing
         ' ".old" is appended, so "a.txt" becomes "a.txt.old" and is no longer accepted as a .txt
         ' file on a later run.
-        If Not Right(FileName, 4) = ".old" And ImportFiles Then
+        If Not Right(FileName, 4) = ".old" And bImported Then
             Rename(FileName, FileName & ".old")
         End If
     End Function
@@ -525,10 +519,10 @@ ImportFiles_Err2:
         mSTLLipp = ""
         mTellimLipp = ""
 
-        On Error GoTo ImportFiles_Err2
+        On Error GoTo IncorrectInvoice
 
         If mFileRow = "" Then
-            GoTo ImportFiles_Err2
+            GoTo IncorrectInvoice
         End If
 
         ' Under Resume Next, a field that fails to convert keeps the reset value from above (0,
@@ -591,7 +585,7 @@ ImportFiles_Err2:
         mRDepartmentName = mRDepartment
         mRAccountName = mRAccount
 
-        On Error GoTo ImportFiles_Err2
+        On Error GoTo IncorrectInvoice
         ' A missing deal date is filled from the document date, or the other way round. If both
         ' are missing, the document date check below rejects the row.
         If CLng(mDealDate.ToOADate) = 0 Then
@@ -643,7 +637,7 @@ ImportFiles_Err2:
         End If
         Exit Function
 ' Reached for an empty row or a runtime error after parsing. The caller ignores these rows.
-ImportFiles_Err2:
+IncorrectInvoice:
         CheckRowData = "IncorrectInvoice"
     End Function
 
@@ -662,12 +656,12 @@ ImportFiles_Err2:
         Dim IDGARegister2, IDGARegister3, IDGARegister4, IDGARegister5, IDGBRegister1 As Integer
         Dim IDGBRegister2, IDGBRegister3, IDGBRegister4, IDGBRegister5 As Integer
         Dim IDGRRetailTax As Integer
-        Dim sOR As String
+        Dim DuplicatesWhere As String
         Dim IDGRCurrency As Integer
-        Dim CompanyName, sExportCode As String
+        Dim CompanyName, sCodeSuffix As String
         Dim IDPartner, IDCompany, IDPartnerBAcc, IDGRUnit As Integer
         Dim BaseUnit As Double
-        Dim sRetailCols, sPar As String
+        Dim sRetailCols, sRetailValues As String
         Dim CRS As SAFTypeLibNET.ISAFObject = Nothing
 
         CompanyName = ""
@@ -678,8 +672,8 @@ ImportFiles_Err2:
         extCompanyAddr = ""
         extPartnerAddr = ""
         sRetailCols = ""
-        sPar = ""
-        sExportCode = ""
+        sRetailValues = ""
+        sCodeSuffix = ""
 
         ' The invoice key is every header field joined together. Rows belong to one invoice only
         ' while they sit next to each other with identical header fields. If the same header shows
@@ -774,7 +768,7 @@ ImportFiles_Err2:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrMissing) & " " & mSAFConnect.Parent.Translate("GRCurrency", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mCurrency
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     ' Only nonzero IDs are cached, so a miss is retried on later rows. The key
@@ -800,26 +794,27 @@ ImportFiles_Err2:
                     ' Companies are created even during the first pass, before the user confirms
                     ' anything. Their "Added" log lines are listed at the end of the run.
                     If CRS.EOF Then
-1:                      CRS = mSAFConnect.Parent.InitObject("GRCompany", "", "0=1", "", SAFTypeLibNET.SAFRecordSetType.safForwardOnly)
+InsertCompany:
+                        CRS = mSAFConnect.Parent.InitObject("GRCompany", "", "0=1", "", SAFTypeLibNET.SAFRecordSetType.safForwardOnly)
                         With CRS
                             .AddNew()
-                            .Field("code") = mPartner & sExportCode
+                            .Field("code") = mPartner & sCodeSuffix
                             .Field("ExportCode") = mPartner
                             .Field("Name") = mPartnerName
                             .Update()
                             If .IsValid Then
-                                mStr = SStr(safStrings.str_Added) & " " & mSAFConnect.Parent.Translate("GRCompany", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mPartner & sExportCode
+                                mStr = SStr(safStrings.str_Added) & " " & mSAFConnect.Parent.Translate("GRCompany", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mPartner & sCodeSuffix
                                 mLogCol.Add(mStr)
                                 IDCompany = .Field("ID")
                                 CompanyName = mPartnerName
                             Else
                                 CRS = Nothing
                                 If bFirstScan Then
-                                    mStr = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRCompany", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mPartner & sExportCode
+                                    mStr = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRCompany", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mPartner & sCodeSuffix
                                     mLogCol.Add(mStr)
                                 Else
-                                    SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRCompany", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mPartner & sExportCode
-                                    GoTo CheckRowData_Err
+                                    SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRCompany", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mPartner & sCodeSuffix
+                                    GoTo CleanUp
                                 End If
 
                             End If
@@ -828,24 +823,24 @@ ImportFiles_Err2:
                         If Convert.ToString(CRS.Field("ExportCode")) = "" Then
                             CRS.Field("ExportCode") = mPartner
                             CRS.Update()
-                            GoTo SaveRec
+                            GoTo ReadCompany
                         Else
-                            sExportCode = "_PDImport"
-                            GoTo 1
+                            sCodeSuffix = "_PDImport"
+                            GoTo InsertCompany
                         End If
                     End If
                 Else
                     If Convert.ToString(CRS.Field("ExportCode")) = "" Then
                         CRS.Field("ExportCode") = mPartner
                         CRS.Update()
-                        GoTo SaveRec
+                        GoTo ReadCompany
                     Else
-                        sExportCode = "_PDImport"
-                        GoTo 1
+                        sCodeSuffix = "_PDImport"
+                        GoTo InsertCompany
                     End If
                 End If
             Else
-SaveRec:
+ReadCompany:
                 With CRS
                     IDCompany = .Field("ID")
                     CompanyName = Convert.ToString(.Field("Name"))
@@ -855,7 +850,7 @@ SaveRec:
             CRS = Nothing
             ' The suffix is cleared so the payer lookup does not inherit the partner's "_PDImport"
             ' code.
-            sExportCode = ""
+            sCodeSuffix = ""
 
             ' In this layout the payer is the partner code. This lookup runs after the partner
             ' step, so it finds by ExportCode the company that step may have just created, instead
@@ -868,26 +863,27 @@ SaveRec:
                 If CRS.EOF Then
                     CRS = mSAFConnect.Parent.InitObject("SELECT ID, Name, LocationAddr, ExportCode, SYS_FLAGS FROM GRCompany WHERE DXCode='" & Replace(mPayer, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safSnapshot)
                     If CRS.EOF Then
-12:                     CRS = mSAFConnect.Parent.InitObject("GRCompany", "", "0=1", "", SAFTypeLibNET.SAFRecordSetType.safForwardOnly)
+InsertPayer:
+                        CRS = mSAFConnect.Parent.InitObject("GRCompany", "", "0=1", "", SAFTypeLibNET.SAFRecordSetType.safForwardOnly)
                         With CRS
                             .AddNew()
-                            .Field("code") = mPayer & sExportCode
+                            .Field("code") = mPayer & sCodeSuffix
                             .Field("ExportCode") = mPayer
                             .Field("Name") = mPayerName
                             .Update()
                             If .IsValid Then
-                                mStr = SStr(safStrings.str_Added) & " " & mSAFConnect.Parent.Translate("GRCompany", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mPayer & sExportCode
+                                mStr = SStr(safStrings.str_Added) & " " & mSAFConnect.Parent.Translate("GRCompany", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mPayer & sCodeSuffix
                                 mLogCol.Add(mStr)
                                 IDPartner = .Field("ID")
                                 PartnerName = mPayerName
                             Else
                                 CRS = Nothing
                                 If bFirstScan Then
-                                    mStr = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRCompany", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mPayer & sExportCode
+                                    mStr = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRCompany", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mPayer & sCodeSuffix
                                     mLogCol.Add(mStr)
                                 Else
-                                    SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRCompany", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mPayer & sExportCode
-                                    GoTo CheckRowData_Err
+                                    SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRCompany", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mPayer & sCodeSuffix
+                                    GoTo CleanUp
                                 End If
 
                             End If
@@ -896,24 +892,24 @@ SaveRec:
                         If Convert.ToString(CRS.Field("ExportCode")) = "" Then
                             CRS.Field("ExportCode") = mPayer
                             CRS.Update()
-                            GoTo SaveRec1
+                            GoTo ReadPayer
                         Else
-                            sExportCode = "_PDImport"
-                            GoTo 12
+                            sCodeSuffix = "_PDImport"
+                            GoTo InsertPayer
                         End If
                     End If
                 Else
                     If Convert.ToString(CRS.Field("ExportCode")) = "" Then
                         CRS.Field("ExportCode") = mPayer
                         CRS.Update()
-                        GoTo SaveRec1
+                        GoTo ReadPayer
                     Else
-                        sExportCode = "_PDImport"
-                        GoTo 12
+                        sCodeSuffix = "_PDImport"
+                        GoTo InsertPayer
                     End If
                 End If
             Else
-SaveRec1:
+ReadPayer:
                 With CRS
                     IDPartner = .Field("ID")
                     PartnerName = Convert.ToString(.Field("Name"))
@@ -921,7 +917,7 @@ SaveRec1:
                 End With
             End If
             CRS = Nothing
-            sExportCode = ""
+            sCodeSuffix = ""
 
             ' The partner's default bank account is used if there is one, otherwise any of its
             ' accounts, otherwise 0.
@@ -951,7 +947,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrMissing) & " " & mSAFConnect.Parent.Translate("GRTax", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mTax
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
 
                 Else
@@ -967,7 +963,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrMissing) & " " & mSAFConnect.Parent.Translate("BRAccount", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mAccount
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gAccountIDColl.Add(mAccount, IDBRAccount)
@@ -982,7 +978,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrMissing) & " " & mSAFConnect.Parent.Translate("GRTermPayment", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mTermPayment
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gTermPIDColl.Add(mTermPayment, IDGRTermPayment)
@@ -997,7 +993,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrMissing) & " " & mSAFConnect.Parent.Translate("GRPriceList", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mPriceList
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gPriceListIDColl.Add(mPriceList, IDGRPriceList)
@@ -1012,7 +1008,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("DRStore", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mStore
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gStoreIDColl.Add(mStore, IDDRStore)
@@ -1027,7 +1023,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrMissing) & " " & mSAFConnect.Parent.Translate("EREMPLOYEE", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mWorker
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gWorkerIDColl.Add(mWorker, IDWorker)
@@ -1042,7 +1038,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRProject", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mProject
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gProjectIDColl.Add(mProject, IDGRProject)
@@ -1057,7 +1053,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRDepartment", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mDepartment
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gDepartmentIDColl.Add(mDepartment, IDGRDepartment)
@@ -1072,7 +1068,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GARegister1", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mKontoReg1
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gKontoReg1IDColl.Add(mKontoReg1, IDGARegister1)
@@ -1087,7 +1083,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GARegister2", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mKontoReg2
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gKontoReg2IDColl.Add(mKontoReg2, IDGARegister2)
@@ -1102,7 +1098,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GARegister3", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mKontoReg3
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gKontoReg3IDColl.Add(mKontoReg3, IDGARegister3)
@@ -1117,7 +1113,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GARegister4", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mKontoReg4
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gKontoReg4IDColl.Add(mKontoReg4, IDGARegister4)
@@ -1132,7 +1128,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GARegister5", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mKontoReg5
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gKontoReg5IDColl.Add(mKontoReg5, IDGARegister5)
@@ -1146,7 +1142,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GBRegister1", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mKorrespReg1
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gKorrespReg1IDColl.Add(mKorrespReg1, IDGBRegister1)
@@ -1161,7 +1157,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GBRegister2", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mKorrespReg2
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gKorrespReg2IDColl.Add(mKorrespReg2, IDGBRegister2)
@@ -1176,7 +1172,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GBRegister3", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mKorrespReg3
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gKorrespReg3IDColl.Add(mKorrespReg3, IDGBRegister3)
@@ -1191,7 +1187,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GBRegister4", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mKorrespReg4
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gKorrespReg4IDColl.Add(mKorrespReg4, IDGBRegister4)
@@ -1206,7 +1202,7 @@ SaveRec1:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GBRegister5", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mKorrespReg5
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gKorrespReg5IDColl.Add(mKorrespReg5, IDGBRegister5)
@@ -1225,12 +1221,12 @@ SaveRec1:
             End If
             ' The first pass stops before the duplicate check and invoice creation. It goes
             ' straight on to the row lookups so that missing row data is collected too.
-            If bFirstScan Then GoTo SkipCheck
+            If bFirstScan Then GoTo CONTINUE_ROWS
 
             ' An invoice counts as a duplicate when it matches the same company, source document
             ' number and deal date.
-            sOR = "IDGRCompany=" & IDCompany & " and Sourcedocno='" & Replace(mDocNo, "'", "''") & "' and dealdate=" & SQLDate(CStr(mDealDate), False, False)
-            mInvoice = mSAFConnect.Parent.InitObject(mDocName, "", sOR, "", SAFTypeLibNET.SAFRecordSetType.safForwardOnly)
+            DuplicatesWhere = "IDGRCompany=" & IDCompany & " and Sourcedocno='" & Replace(mDocNo, "'", "''") & "' and dealdate=" & SQLDate(CStr(mDealDate), False, False)
+            mInvoice = mSAFConnect.Parent.InitObject(mDocName, "", DuplicatesWhere, "", SAFTypeLibNET.SAFRecordSetType.safForwardOnly)
 
             If Not mInvoice.EOF Then
                 ' eAction is kept between invoices. After Add all or Skip all no more dialogs
@@ -1260,7 +1256,7 @@ SaveRec1:
                     If Not bOK Then
                         bNeedCancel = True
                         SaveRecord = "Canceled"
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     Else
                         Select Case Convert.ToString(ParamsValue(sP, New String() {"Action"}))
                             Case SStr(safStrings.str_Add)
@@ -1270,17 +1266,17 @@ SaveRec1:
                             Case SStr(safStrings.str_Skip)
                                 eAction = eActions.eSkip
                                 bSkipped = True
-                                GoTo Do_Skip
+                                GoTo SkipRecord
                             Case SStr(safStrings.str_SkipAll)
                                 eAction = eActions.eSkipAll
                                 bSkipped = True
-                                GoTo Do_Skip
+                                GoTo SkipRecord
                             ' An unexpected answer is treated as Skip all.
                             Case Else
                                 eAction = eActions.eSkipAll
                                 bSkipped = True
                                 Debug.Assert(False)
-                                GoTo Do_Skip
+                                GoTo SkipRecord
                         End Select
 
                     End If
@@ -1291,7 +1287,7 @@ SaveRec1:
                         mInvoice = mSAFConnect.Parent.InitObject(mDocName, "", "0=1", "", SAFTypeLibNET.SAFRecordSetType.safForwardOnly)
                     ElseIf eAction = eActions.eSkipAll Then
                         bSkipped = True
-                        GoTo Do_Skip
+                        GoTo SkipRecord
                     End If
                 End If
             Else
@@ -1353,7 +1349,7 @@ SaveRec1:
                     ' under the one that failed.
                     mLastDocStr = ""
                     .Execute("EnableLogging", Nothing, 0)
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
                 .Execute("EnableLogging", Nothing, 0)
             End With
@@ -1361,11 +1357,11 @@ SaveRec1:
         ' bSkipped is cleared only when the header key changes. So after the user skips a
         ' duplicate, every following row of that same invoice also returns the skipped message and
         ' is never inserted.
-        If bSkipped Then GoTo Do_Skip
+        If bSkipped Then GoTo SkipRecord
 ' The row-level IDs are reset here so the header's tax, account, department, store, project,
 ' worker and register IDs do not carry into the row. A row field left empty is stored as NULL, not
 ' as the header value.
-SkipCheck:
+CONTINUE_ROWS:
         IDGRTax = 0
         IDBRAccount = 0
         IDGRDepartment = 0
@@ -1440,7 +1436,7 @@ SkipCheck:
             IDGRRetailTax = gTaxIDColl.Item(mRRetailTax)
         End If
 
-        On Error GoTo CheckRowData_Err
+        On Error GoTo CleanUp
         If IDGRArticle = 0 Then
             IDGRArticle = GetRegisterID("GRArticle", mArticle, "ExportCode", False, mArticleName)
             If IDGRArticle = 0 Then
@@ -1449,7 +1445,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRArticle", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mArticle
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gArticleIDColl.Add(mArticle, IDGRArticle)
@@ -1471,7 +1467,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRDepartment", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRDepartment
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gDepartmentIDColl.Add(mRDepartment, IDGRDepartment)
@@ -1486,7 +1482,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrMissing) & " " & mSAFConnect.Parent.Translate("GRTax", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRTax
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gTaxIDColl.Add(mRTax, IDGRTax)
@@ -1502,7 +1498,7 @@ SkipCheck:
                         mLogCol.Add(mStr)
                     Else
                         SaveRecord = SStr(safStrings.str_ErrMissing) & " " & mSAFConnect.Parent.Translate("GRTax", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRRetailTax
-                        GoTo CheckRowData_Err
+                        GoTo CleanUp
                     End If
                 Else
                     gTaxIDColl.Add(mRRetailTax, IDGRRetailTax)
@@ -1518,7 +1514,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrMissing) & " " & mSAFConnect.Parent.Translate("BRAccount", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRAccount
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gAccountIDColl.Add(mRAccount, IDBRAccount)
@@ -1533,7 +1529,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("DRStore", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRStore
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gStoreIDColl.Add(mRStore, IDDRStore)
@@ -1548,7 +1544,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrMissing) & " " & mSAFConnect.Parent.Translate("EREMPLOYEE", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRWorker
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gWorkerIDColl.Add(mRWorker, IDWorker)
@@ -1563,7 +1559,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRProject", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRProject
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gProjectIDColl.Add(mRProject, IDGRProject)
@@ -1578,7 +1574,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GARegister1", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRKontoReg1
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gKontoReg1IDColl.Add(mRKontoReg1, IDGARegister1)
@@ -1593,7 +1589,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GARegister2", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRKontoReg2
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gKontoReg2IDColl.Add(mRKontoReg2, IDGARegister2)
@@ -1608,7 +1604,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GARegister3", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRKontoReg3
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gKontoReg3IDColl.Add(mRKontoReg3, IDGARegister3)
@@ -1623,7 +1619,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GARegister4", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRKontoReg4
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gKontoReg4IDColl.Add(mRKontoReg4, IDGARegister4)
@@ -1638,7 +1634,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GARegister5", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRKontoReg5
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gKontoReg5IDColl.Add(mRKontoReg5, IDGARegister5)
@@ -1652,7 +1648,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GBRegister1", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRKorrespReg1
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gKorrespReg1IDColl.Add(mRKorrespReg1, IDGBRegister1)
@@ -1667,7 +1663,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GBRegister2", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRKorrespReg2
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gKorrespReg2IDColl.Add(mRKorrespReg2, IDGBRegister2)
@@ -1681,7 +1677,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GBRegister3", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRKorrespReg3
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gKorrespReg3IDColl.Add(mRKorrespReg3, IDGBRegister3)
@@ -1696,7 +1692,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GBRegister4", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRKorrespReg4
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gKorrespReg4IDColl.Add(mRKorrespReg4, IDGBRegister4)
@@ -1711,7 +1707,7 @@ SkipCheck:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GBRegister5", SAFTypeLibNET.SAFLanguageEnum.safDefault, SAFTypeLibNET.SAFLanguageEnum.safLicense) & ": " & mRKorrespReg5
-                    GoTo CheckRowData_Err
+                    GoTo CleanUp
                 End If
             Else
                 gKorrespReg5IDColl.Add(mRKorrespReg5, IDGBRegister5)
@@ -1732,7 +1728,7 @@ SkipCheck:
                             ' amount. For example, 120 at 20 percent gives 120 - 120 / 1.2 = 20.
                             mRRetailTaxAmount = CDbl(mRRetailAmount) - CDbl(mRRetailAmount) / (1 + CDbl(mRRetailTax) / 100)
                             sRetailCols = ", RetailAmount, IDRetailTax, RetailTaxAmount"
-                            sPar = ", " & SQLDouble(CDbl(mRRetailAmount)) & ", " & If(IDGRRetailTax = 0, "NULL", CStr(IDGRRetailTax)) & ", " & SQLDouble(CDbl(mRRetailTaxAmount))
+                            sRetailValues = ", " & SQLDouble(CDbl(mRRetailAmount)) & ", " & If(IDGRRetailTax = 0, "NULL", CStr(IDGRRetailTax)) & ", " & SQLDouble(CDbl(mRRetailTaxAmount))
                         End If
                     End If
                 End If
@@ -1743,23 +1739,23 @@ SkipCheck:
             ' mInvoice must be open on the current invoice when this runs. mRTaxAmount is not read
             ' from the file, so the row tax amount written here is 0.
             sSQL = "INSERT INTO " & mDocName & "Row (Quantity, BaseQuantity,Amount,TaxAmount, Name, ArticleType, IDGRTax, IDGRArticle, IDGRUnit, IDBRAccount, ID" & mDocName & ", IDGRDepartment, IDGRCompany" & sRetailCols & ", IDDRStore, IDGRProject, IDWorker, IDGARegister1, IDGARegister2, IDGARegister3, IDGARegister4, IDGARegister5, IDGBRegister1, IDGBRegister2, IDGBRegister3, IDGBRegister4, IDGBRegister5) " & _
-            "SELECT " & SQLDouble(mQuantity) & ", " & SQLDouble(BaseUnit) & ", " & SQLDouble(mAmount) & ", " & SQLDouble(mRTaxAmount) & ", A.Name, A.ArticleType, " & If(IDGRTax = 0, "NULL", CStr(IDGRTax)) & ", A.ID, A.IDGRUnit, " & If(IDBRAccount = 0, "NULL", CStr(IDBRAccount)) & ", " & mInvoice.Field("ID") & ", " & If(IDGRDepartment = 0, "NULL", CStr(IDGRDepartment)) & ", " & mInvoice.Field("IDGRCompany") & sPar & ", " & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ", " & If(IDGRProject = 0, "NULL", CStr(IDGRProject)) & ", " & If(IDWorker = 0, "NULL", CStr(IDWorker)) & ", " & If(IDGARegister1 = 0, "NULL", CStr(IDGARegister1)) & ", " & If(IDGARegister2 = 0, "NULL", CStr(IDGARegister2)) & ", " & If(IDGARegister3 = 0, "NULL", CStr(IDGARegister3)) & ", " & If(IDGARegister4 = 0, "NULL", CStr(IDGARegister4)) & ", " & If(IDGARegister5 = 0, "NULL", CStr(IDGARegister5)) & ", " & If(IDGBRegister1 = 0, "NULL", CStr(IDGBRegister1)) & ", " & If(IDGBRegister2 = 0, "NULL", CStr(IDGBRegister2)) & ", " & If(IDGBRegister3 = 0, "NULL", CStr(IDGBRegister3)) & ", " & If(IDGBRegister4 = 0, "NULL", CStr(IDGBRegister4)) & ", " & If(IDGBRegister5 = 0, "NULL", CStr(IDGBRegister5)) & " FROM GRArticle A WHERE A.ID=" & IDGRArticle
+            "SELECT " & SQLDouble(mQuantity) & ", " & SQLDouble(BaseUnit) & ", " & SQLDouble(mAmount) & ", " & SQLDouble(mRTaxAmount) & ", A.Name, A.ArticleType, " & If(IDGRTax = 0, "NULL", CStr(IDGRTax)) & ", A.ID, A.IDGRUnit, " & If(IDBRAccount = 0, "NULL", CStr(IDBRAccount)) & ", " & mInvoice.Field("ID") & ", " & If(IDGRDepartment = 0, "NULL", CStr(IDGRDepartment)) & ", " & mInvoice.Field("IDGRCompany") & sRetailValues & ", " & If(IDDRStore = 0, "NULL", CStr(IDDRStore)) & ", " & If(IDGRProject = 0, "NULL", CStr(IDGRProject)) & ", " & If(IDWorker = 0, "NULL", CStr(IDWorker)) & ", " & If(IDGARegister1 = 0, "NULL", CStr(IDGARegister1)) & ", " & If(IDGARegister2 = 0, "NULL", CStr(IDGARegister2)) & ", " & If(IDGARegister3 = 0, "NULL", CStr(IDGARegister3)) & ", " & If(IDGARegister4 = 0, "NULL", CStr(IDGARegister4)) & ", " & If(IDGARegister5 = 0, "NULL", CStr(IDGARegister5)) & ", " & If(IDGBRegister1 = 0, "NULL", CStr(IDGBRegister1)) & ", " & If(IDGBRegister2 = 0, "NULL", CStr(IDGBRegister2)) & ", " & If(IDGBRegister3 = 0, "NULL", CStr(IDGBRegister3)) & ", " & If(IDGBRegister4 = 0, "NULL", CStr(IDGBRegister4)) & ", " & If(IDGBRegister5 = 0, "NULL", CStr(IDGBRegister5)) & " FROM GRArticle A WHERE A.ID=" & IDGRArticle
 
             bOK = mSAFConnect.ExecuteSQL(sSQL, SAFTypeLibNET.AS_SQL_NOLOG)
-            If Not bOK Then GoTo CheckRowData_Err
+            If Not bOK Then GoTo CleanUp
             Return "OK!"
         End If
         Return "FirstScanOK!"
 
 ' mInvoice is dropped so that the next header change does not run AfterUpdate on the existing
 ' duplicate the user chose to skip.
-Do_Skip:
+SkipRecord:
         mInvoice = Nothing
         Return SStr(safStrings.str_Skipped)
 
 ' This is the common exit for failures. A runtime error with no message set gets the generic
 ' insert error.
-CheckRowData_Err:
+CleanUp:
         spUpdate = Nothing
         CRS = Nothing
         If SaveRecord = "" Then
@@ -1768,10 +1764,10 @@ CheckRowData_Err:
     End Function
 
     ''' <summary>
-    ''' This plugin only imports. Return Nothing in a Boolean function yields False.
+    ''' This plugin only imports.
     ''' </summary>
     Public Function SetOptions(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object) As Boolean Implements SAFPluginNET.ISAFImportExportNET.SetOptions
-        Return Nothing
+        Return False
 
     End Function
 
