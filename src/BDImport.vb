@@ -93,20 +93,19 @@ Public Class BDImport
     ''' always returns Nothing; results go to the .err file and the dialogs.
     ''' </summary>
     Private Function ImportData(SAFConnect As ISAFConnect, FileName As String) As Object Implements ISAFImportExportNET.ImportData
-        ' This local mStr hides the field of the same name. It holds the message reported at
-        ' Err_Out, while Me.mStr is the field used as scratch and SaveRecord writes the field.
-        Dim mStr As String = ""
+        ' sErr holds the message reported at Err_Out.
+        Dim sErr As String = ""
         Dim i As Integer
         Dim RowCount As Integer
         Dim mDir As String
         Dim mFile As String
-        Dim LF As String = ""
+        Dim sMessages As String = ""
         Dim mFileRows() As String = New String() {}
-        Dim mStr2 As String
+        Dim sRowMessage As String
         Dim ErrDesc As String
         Dim R As Integer
         Dim objParams As ISAFParams
-        Dim bOK As Boolean
+        Dim bImported As Boolean
         Dim FullColName As String
         Dim Header() As String
 
@@ -121,25 +120,25 @@ Public Class BDImport
 
         ' The default unit is looked up by SAFINDEX first, then by code "tk", then by "-". If none
         ' exists, the import stops.
-        Dim AO As ISAFObject = mSAFConnect.Parent.InitObject("Select ID from GRUnit where SAFINDEX='SAFTk'", "", "", "", SAFRecordSetType.AS_REC_FORWARD_INSERT)
+        Dim rsUnit As ISAFObject = mSAFConnect.Parent.InitObject("Select ID from GRUnit where SAFINDEX='SAFTk'", "", "", "", SAFRecordSetType.AS_REC_FORWARD_INSERT)
 
-        If AO.EOF Then
-            AO = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='tk'", "", "", "", SAFRecordSetType.AS_REC_FORWARD_INSERT)
+        If rsUnit.EOF Then
+            rsUnit = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='tk'", "", "", "", SAFRecordSetType.AS_REC_FORWARD_INSERT)
         End If
-        If AO.EOF Then
-            AO = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='-'", "", "", "", SAFRecordSetType.AS_REC_FORWARD_INSERT)
+        If rsUnit.EOF Then
+            rsUnit = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='-'", "", "", "", SAFRecordSetType.AS_REC_FORWARD_INSERT)
         End If
-        If AO.EOF Then
+        If rsUnit.EOF Then
             mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ErrUnit), SAFMsgBoxStyle.saExclamation, "", "", 0)
             GoTo Err_Out
         End If
-        mDefaultIDGRUnit = AO.Field("ID")
-        AO = Nothing
+        mDefaultIDGRUnit = rsUnit.Field("ID")
+        rsUnit = Nothing
         mSAFServer = mSAFConnect.Parent
 
-        ' mStr is set before each stage, so a runtime error that jumps to Err_Out is reported with
+        ' sErr is set before each stage, so a runtime error that jumps to Err_Out is reported with
         ' the text of the stage that failed.
-        mStr = SStr(UIStrings.safStrings.str_ErrOpenFile) 'Error: Faili avamine ebaõnnestus! (vigase failinimega ilmselt)
+        sErr = SStr(UIStrings.safStrings.str_ErrOpenFile) 'Error: Faili avamine ebaõnnestus! (vigase failinimega ilmselt)
         ' Under Option Compare Text these extension tests ignore case, so ".TXT" also matches.
         If Right(FileName, 4) = ".txt" Or Right(FileName, 4) = ".csv" Then
             Dim sr As StreamReader = New StreamReader(FileName, Encoding.Default, True)
@@ -190,17 +189,17 @@ Public Class BDImport
         ElseIf mImportType = "O" Then
             bMType = False
         Else
-            mStr = SStr(UIStrings.safStrings.str_ErrInvalidTypeB)
+            sErr = SStr(UIStrings.safStrings.str_ErrInvalidTypeB)
             GoTo Err_Out
         End If
         ' A value of 0 means the option is not set for this user.
         mDocTypeID = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "GRDocType", 0, False)
         mDocSeriesID = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "GRDocSeries", 0, False)
         If mDocTypeID = 0 Then
-            mStr = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER)
+            sErr = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER)
             GoTo Err_Out
         ElseIf mDocSeriesID = 0 Then
-            mStr = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER)
+            sErr = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER)
             GoTo Err_Out
         End If
 
@@ -211,21 +210,18 @@ Public Class BDImport
             Call mCallback.Notify(124, AS_NOTIFY_UPDATE_BAR, "", Nothing)
         End If
 
-        mStr = SStr(UIStrings.safStrings.str_ErrDataError) 'Error: Faili lugemine ebaõnnestus!
+        sErr = SStr(UIStrings.safStrings.str_ErrDataError) 'Error: Faili lugemine ebaõnnestus!
 
         bFirstScan = True
         ' The set ignores case, so a code used on many rows is logged only once.
         mLogCol = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
-        Dim iDT As System.Data.DataTable
-
         If mUseADO Then
             '*** DBF
-            iDT = DT
             UCol = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
             RCol = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-            For i = 0 To iDT.Columns.Count - 1
-                FullColName = iDT.Columns(i).ColumnName
+            For i = 0 To DT.Columns.Count - 1
+                FullColName = DT.Columns(i).ColumnName
                 ' Unlike the text branch, a renamed H_/L_ column also lands in RCol here, because
                 ' the U_/I_ test runs after the rename.
                 If Left(FullColName, 2) = "H_" Or Left(FullColName, 2) = "L_" Then
@@ -243,19 +239,19 @@ Public Class BDImport
 
             Next
 
-FirsScan:
-            For R = 0 To iDT.Rows.Count - 1
-                mCurrentRow = iDT.Rows(R)
-                mStr2 = CheckRowData()
+FirstScan:
+            For R = 0 To DT.Rows.Count - 1
+                mCurrentRow = DT.Rows(R)
+                sRowMessage = CheckRowData()
                 ' "IncorrectInvoice" rows are dropped silently in both passes.
-                If mStr2 = "IncorrectInvoice" Then
+                If sRowMessage = "IncorrectInvoice" Then
 
                 Else
 
-                    If mStr2 = "" Then
-                        mStr2 = SaveRecord()
-                        If mStr2 = "Canceled" Then
-                            LF = LF & vbCrLf & SStr(UIStrings.safStrings.str_Canceled)
+                    If sRowMessage = "" Then
+                        sRowMessage = SaveRecord()
+                        If sRowMessage = "Canceled" Then
+                            sMessages = sMessages & vbCrLf & SStr(UIStrings.safStrings.str_Canceled)
                             GoTo NextFile
                         End If
                     End If
@@ -263,19 +259,19 @@ FirsScan:
                     If Not bFirstScan Then
                         ' The status is padded to 40 characters. For example, "OK!" gets 37
                         ' spaces; a status of 39 characters or more gets one space.
-                        LF = If(Trim(LF) = "", "", LF & vbCrLf) & mStr2 & New String(" "c, 40 - If(Len(mStr2) < 40, Len(mStr2), 39)) & " Doc no: " & mDocNo & "   Date: " & mDocDate
+                        sMessages = If(Trim(sMessages) = "", "", sMessages & vbCrLf) & sRowMessage & New String(" "c, 40 - If(Len(sRowMessage) < 40, Len(sRowMessage), 39)) & " Doc no: " & mDocNo & "   Date: " & mDocDate
                     End If
                 End If
                 If Not mCallback Is Nothing Then
                     ' A False return from Notify means the user cancelled. CleanUp skips the log
-                    ' and dialogs, and bOK stays False, so the file is not renamed.
+                    ' and dialogs, and bImported stays False, so the file is not renamed.
                     If Not mCallback.Notify(124, AS_NOTIFY_UPDATE_BAR, "", Nothing) Then
                         GoTo CleanUp
                     End If
                 End If
             Next
 
-            Me.mStr = ""
+            mStr = ""
             If bFirstScan Then
                 For Each mLog In mLogCol
                     ' Only "add", "missing" and "field missing" entries are shown. The last three
@@ -284,32 +280,30 @@ FirsScan:
                     If Left(mLog, Len(SStr(UIStrings.safStrings.str_ErrAdd))) = SStr(UIStrings.safStrings.str_ErrAdd) Or _
                         Left(mLog, Len(SStr(UIStrings.safStrings.str_ErrMissing))) = SStr(UIStrings.safStrings.str_ErrMissing) Or _
                         Left(mLog, Len(SStr(UIStrings.safStrings.str_FieldMissing)) - 3) = Left(SStr(UIStrings.safStrings.str_FieldMissing), Len(SStr(UIStrings.safStrings.str_FieldMissing)) - 3) Then
-                        Me.mStr = Me.mStr & vbCrLf & mLog
+                        mStr = mStr & vbCrLf & mLog
                     End If
                 Next
-                If Me.mStr <> "" Then
+                If mStr <> "" Then
                     ' The list of unknown codes is put in front, so it heads the log.
-                    LF = Me.mStr & vbCrLf & LF
+                    sMessages = mStr & vbCrLf & sMessages
                     ' Only Yes starts the writing pass. Any other answer goes to
                     ' NextFile, so no document is written and the file keeps its name.
-                    If mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ErrLogQuestion) & vbCrLf & Me.mStr, SAFMsgBoxStyle.safYesNo Or SAFMsgBoxStyle.safExclamation Or SAFMsgBoxStyle.safDefaultButton2, "", "", 0) = SAFMsgBoxResult.safYES Then 'Jätkata?
+                    If mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ErrLogQuestion) & vbCrLf & mStr, SAFMsgBoxStyle.safYesNo Or SAFMsgBoxStyle.safExclamation Or SAFMsgBoxStyle.safDefaultButton2, "", "", 0) = SAFMsgBoxResult.safYES Then 'Jätkata?
 
                         bFirstScan = False
                         ' The second pass reads every row again from the start. The code caches
                         ' keep the IDs found in the first pass, so the registers are not queried a
                         ' second time.
-                        GoTo FirsScan
+                        GoTo FirstScan
 
                     Else
                         GoTo NextFile
                     End If
                 Else
-                    bFirstScan = False : GoTo FirsScan
+                    bFirstScan = False : GoTo FirstScan
                 End If
             Else
             End If
-
-            iDT = Nothing
 
             ' SaveRecord closes a document only when the next one starts, so the last open
             ' document gets its AfterUpdate here.
@@ -361,22 +355,22 @@ RestartSCan:
 
                 mFileRow = Trim(mFileRows(R))
 
-                mStr2 = CheckRowData()
-                If mStr2 = "IncorrectInvoice" Then
+                sRowMessage = CheckRowData()
+                If sRowMessage = "IncorrectInvoice" Then
 
 
                 Else
 
-                    If mStr2 = "" Then
-                        mStr2 = SaveRecord()
-                        If mStr2 = "Canceled" Then
-                            LF = LF & vbCrLf & SStr(UIStrings.safStrings.str_Canceled)
+                    If sRowMessage = "" Then
+                        sRowMessage = SaveRecord()
+                        If sRowMessage = "Canceled" Then
+                            sMessages = sMessages & vbCrLf & SStr(UIStrings.safStrings.str_Canceled)
                             GoTo NextFile
                         End If
                     End If
 
                     If Not bFirstScan Then
-                        LF = If(Trim(LF) = "", "", LF & vbCrLf) & SStr(UIStrings.safStrings.str_row) & R + 1 & " " & mStr2 & New String(" "c, 40 - If(Len(mStr2) < 40, Len(mStr2), 39)) & " Doc no: " & mDocNo & "   Date: " & mDocDate
+                        sMessages = If(Trim(sMessages) = "", "", sMessages & vbCrLf) & SStr(UIStrings.safStrings.str_row) & R + 1 & " " & sRowMessage & New String(" "c, 40 - If(Len(sRowMessage) < 40, Len(sRowMessage), 39)) & " Doc no: " & mDocNo & "   Date: " & mDocDate
 
                     End If
                 End If
@@ -389,18 +383,18 @@ RestartSCan:
 
             Next
 
-            Me.mStr = ""
+            mStr = ""
             If bFirstScan Then
                 For Each mLog In mLogCol
                     If Left(mLog, Len(SStr(UIStrings.safStrings.str_ErrAdd))) = SStr(UIStrings.safStrings.str_ErrAdd) Or _
                         Left(mLog, Len(SStr(UIStrings.safStrings.str_ErrMissing))) = SStr(UIStrings.safStrings.str_ErrMissing) Or _
                         Left(mLog, Len(SStr(UIStrings.safStrings.str_FieldMissing)) - 3) = Left(SStr(UIStrings.safStrings.str_FieldMissing), Len(SStr(UIStrings.safStrings.str_FieldMissing)) - 3) Then
-                        Me.mStr = Me.mStr & vbCrLf & mLog
+                        mStr = mStr & vbCrLf & mLog
                     End If
                 Next
-                If Me.mStr <> "" Then
-                    LF = Me.mStr & vbCrLf & LF
-                    If mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ErrLogQuestion) & vbCrLf & Me.mStr, SAFMsgBoxStyle.safYesNo Or SAFMsgBoxStyle.safExclamation Or SAFMsgBoxStyle.safDefaultButton2, "", "", 0) = SAFMsgBoxResult.safYES Then 'Jätkata?
+                If mStr <> "" Then
+                    sMessages = mStr & vbCrLf & sMessages
+                    If mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ErrLogQuestion) & vbCrLf & mStr, SAFMsgBoxStyle.safYesNo Or SAFMsgBoxStyle.safExclamation Or SAFMsgBoxStyle.safDefaultButton2, "", "", 0) = SAFMsgBoxResult.safYES Then 'Jätkata?
 
                         bFirstScan = False
                         GoTo RestartSCan
@@ -434,28 +428,28 @@ RestartSCan:
         End If
 
 
-        bOK = True
+        bImported = True
 
 NextFile:
-        Me.mStr = ""
+        mStr = ""
         For Each mLog In mLogCol
             If Left(mLog, Len(SStr(UIStrings.safStrings.str_Added))) = SStr(UIStrings.safStrings.str_Added) Then 'Read
-                Me.mStr = Me.mStr & vbCrLf & mLog
+                mStr = mStr & vbCrLf & mLog
             End If
         Next
-        If Me.mStr <> "" Then
+        If mStr <> "" Then
             ' Each entry was appended with a leading CrLf; the first one is removed.
-            If Left(Me.mStr, 2) = vbCrLf Then
-                Me.mStr = Mid(Me.mStr, 3)
+            If Left(mStr, 2) = vbCrLf Then
+                mStr = Mid(mStr, 3)
             End If
 
-            LF = Me.mStr & vbCrLf & LF
+            sMessages = mStr & vbCrLf & sMessages
         End If
-        mStr = LF
+        sErr = sMessages
         ' The description must be read before On Error Resume Next, which clears Err.
         ErrDesc = Err.Description
         On Error Resume Next
-        If Trim(LF) = "" Then
+        If Trim(sMessages) = "" Then
             If Not mCallback Is Nothing Then
                 Call mCallback.Notify(124, AS_NOTIFY_STATUS_TEXT, " ", Nothing)
                 Call mCallback.MsgBox(124, SStr(UIStrings.safStrings.str_ErrNoCorrectRows), SAFMsgBoxStyle.safOKOnly, "", "", 0)
@@ -465,7 +459,7 @@ NextFile:
             ' The log replaces the last three characters of the path, so "rows.txt" becomes
             ' "rows.err". StreamWriter overwrites any earlier log.
             Dim wStream As StreamWriter = New StreamWriter(Left(FileName, Len(FileName) - 3) & "err")
-            wStream.WriteLine("****** Errors " & Today() & " " & TimeOfDay & " ******" & vbCrLf & mStr & vbCrLf & ErrDesc)
+            wStream.WriteLine("****** Errors " & Today() & " " & TimeOfDay & " ******" & vbCrLf & sErr & vbCrLf & ErrDesc)
 
             wStream.Close()
             If Not mCallback Is Nothing And Not bFirstScan Then
@@ -475,7 +469,7 @@ NextFile:
 
                 Dim Result As frmImpMessagesBase = New frmImpMessagesBase
                 ' The results dialog opens only after the writing pass.
-                Result.Messages = LF
+                Result.Messages = sMessages
                 Result.ShowDialog()
                 Result.Dispose()
                 Result = Nothing
@@ -483,19 +477,19 @@ NextFile:
             End If
 
         End If
-        ' Clearing mStr makes the fall-through into Err_Out write and show nothing.
-        mStr = ""
+        ' Clearing sErr makes the fall-through into Err_Out write and show nothing.
+        sErr = ""
 
 Err_Out:
         ErrDesc = Err.Description
         On Error Resume Next
-        If mStr <> "" Then
+        If sErr <> "" Then
             Dim errStream As StreamWriter = New StreamWriter(Left(FileName, Len(FileName) - 3) & "err")
-            errStream.WriteLine("****** Errors " & Today() & " " & TimeOfDay & " ******" & vbCrLf & mStr & vbCrLf & ErrDesc)
+            errStream.WriteLine("****** Errors " & Today() & " " & TimeOfDay & " ******" & vbCrLf & sErr & vbCrLf & ErrDesc)
             errStream.Close()
             If Not mCallback Is Nothing Then
                 Call mCallback.Notify(124, AS_NOTIFY_STATUS_TEXT, " ", Nothing)
-                Call mCallback.MsgBox(124, mStr & vbCrLf & ErrDesc, SAFMsgBoxStyle.saExclamation, "", "", 0)
+                Call mCallback.MsgBox(124, sErr & vbCrLf & ErrDesc, SAFMsgBoxStyle.saExclamation, "", "", 0)
             End If
         End If
 CleanUp:
@@ -507,7 +501,7 @@ CleanUp:
 
         ' Only a completed import renames the file to .old, so a failed, declined or cancelled
         ' file can be imported again.
-        If Not Right(FileName, 4) = ".old" And bOK Then
+        If Not Right(FileName, 4) = ".old" And bImported Then
             Rename(FileName, FileName & ".old")
         End If
 
@@ -535,7 +529,7 @@ CleanUp:
         mArticle = ""
         mRAccount = ""
         mRDepartment = ""
-        On Error GoTo NotaInvoice
+        On Error GoTo IncorrectInvoice
         Dim CurrentRowArr() As String
         If mUseADO Then
 
@@ -554,13 +548,13 @@ CleanUp:
                 mArticle = FieldToText(.Item("Artikkel"))
                 mRDepartment = FieldToText(.Item("ArtKoht"))
                 mRAccount = FieldToText(.Item("ArtKonto"))
-                On Error GoTo NotaInvoice
+                On Error GoTo IncorrectInvoice
             End With
         Else
             ' An empty line, such as the one produced by a trailing CrLf, is skipped without a log
             ' entry.
             If mFileRow = "" Then
-                GoTo NotaInvoice
+                GoTo IncorrectInvoice
             End If
             On Error Resume Next
             CurrentRowArr = Split(mFileRow, ";")
@@ -578,16 +572,16 @@ CleanUp:
             mDepartment = FieldToText(CurrentRowArr(mFields.Item("Yksus")))
             mWorker = FieldToText(CurrentRowArr(mFields.Item("Teostaja")))
             mProject = FieldToText(CurrentRowArr(mFields.Item("Projekt")))
-            mDocDate = If(IsDate(CurrentRowArr(mFields.Item("VormKuup"))), CDate(CurrentRowArr(CShort(mFields.Item("VormKuup")))), Date.FromOADate(0))
-            mDealDate = If(IsDate(CurrentRowArr(CShort(mFields.Item("Kuupaev")))), CDate(CurrentRowArr(CShort(mFields.Item("Kuupaev")))), Date.FromOADate(0))
-            mAccount = FieldToText(CurrentRowArr(CShort(mFields.Item("Konto"))))
-            mDocNo = FieldToText(CurrentRowArr(CShort(mFields.Item("DokNr"))))
-            mDescription = FieldToText(CurrentRowArr(CShort(mFields.Item("Vali"))))
-            mAmount = CDec(CurrentRowArr(CShort(mFields.Item("Summa"))))
-            mArticle = FieldToText(CurrentRowArr(CShort(mFields.Item("Artikkel"))))
-            mRDepartment = FieldToText(CurrentRowArr(CShort(mFields.Item("ArtKoht"))))
-            mRAccount = FieldToText(CurrentRowArr(CShort(mFields.Item("ArtKonto"))))
-            On Error GoTo NotaInvoice
+            mDocDate = If(IsDate(CurrentRowArr(mFields.Item("VormKuup"))), CDate(CurrentRowArr(mFields.Item("VormKuup"))), Date.FromOADate(0))
+            mDealDate = If(IsDate(CurrentRowArr(mFields.Item("Kuupaev"))), CDate(CurrentRowArr(mFields.Item("Kuupaev"))), Date.FromOADate(0))
+            mAccount = FieldToText(CurrentRowArr(mFields.Item("Konto")))
+            mDocNo = FieldToText(CurrentRowArr(mFields.Item("DokNr")))
+            mDescription = FieldToText(CurrentRowArr(mFields.Item("Vali")))
+            mAmount = CDec(CurrentRowArr(mFields.Item("Summa")))
+            mArticle = FieldToText(CurrentRowArr(mFields.Item("Artikkel")))
+            mRDepartment = FieldToText(CurrentRowArr(mFields.Item("ArtKoht")))
+            mRAccount = FieldToText(CurrentRowArr(mFields.Item("ArtKonto")))
+            On Error GoTo IncorrectInvoice
 
         End If
         ' If only one of the two dates is given, it fills in the other. If both are missing, the
@@ -613,7 +607,7 @@ CleanUp:
 
         End If
         Exit Function
-NotaInvoice:
+IncorrectInvoice:
         CheckRowData = "IncorrectInvoice"
     End Function
 
@@ -637,7 +631,6 @@ NotaInvoice:
         Dim strFields As String = ""
         Dim strValues As String = ""
         Dim BDParams As ISAFParams
-        Dim mObject As ISAFObject
 
         '*** Check if invoice doc exists only for a first line
         If mLastDocStr <> CStr(mDocDate) & CStr(mDealDate) & mDocNo & mDescription Then
@@ -659,12 +652,12 @@ NotaInvoice:
             On Error Resume Next
             If Not bFirstScan Then
                 ' The key is stored only in the writing pass. The first pass enters this block on
-                ' every row and jumps to Lock1_1, so the first row of the second pass always opens
-                ' a document.
+                ' every row and jumps to CONTINUE_ROWS, so the first row of the second pass always
+                ' opens a document.
                 mLastDocStr = CStr(mDocDate) & CStr(mDealDate) & mDocNo & mDescription
 
             End If
-            If bFirstScan Then GoTo Lock1_1
+            If bFirstScan Then GoTo CONTINUE_ROWS
             ' An existing document is matched on SourceDocNo and DealDate only. Quotes in the
             ' number are doubled for the SQL literal.
             mFilter = "Sourcedocno='" & Replace(mDocNo, "'", "''") & "' and dealdate=" & SQLDate(CStr(mDealDate), False, False)
@@ -699,7 +692,7 @@ NotaInvoice:
                         ' ImportData.
                         bNeedCancel = True
                         SaveRecord = "Canceled"
-                        GoTo CheckFirstScan
+                        GoTo CleanUp
                     Else
 
                         Select Case Convert.ToString(get_ParamsValue(BDParams, New String() {"Action"}))
@@ -713,17 +706,17 @@ NotaInvoice:
                             Case SStr(UIStrings.safStrings.str_Skip)
                                 eAction = eActions.eSkip
                                 bSkipped = True
-                                GoTo LockNoAction
+                                GoTo SkipRecord
 
                             Case SStr(UIStrings.safStrings.str_SkipAll)
                                 eAction = eActions.eSkipAll
                                 bSkipped = True
-                                GoTo LockNoAction
+                                GoTo SkipRecord
                             ' An unrecognised answer is treated as SkipAll.
                             Case Else
                                 eAction = eActions.eSkipAll
                                 bSkipped = True
-                                GoTo LockNoAction
+                                GoTo SkipRecord
                         End Select
 
                     End If
@@ -732,10 +725,10 @@ NotaInvoice:
                         ' The "0=1" filter opens an empty recordset that is used only to insert
                         ' the new document.
                         mInvoice = mSAFConnect.Parent.InitObject(mDocName, "", "0=1", "", SAFRecordSetType.AS_REC_FORWARD_INSERT)
-                        GoTo Lock1
+                        GoTo InsertInvoice
                     ElseIf eAction = eActions.eSkipAll Then
                         bSkipped = True
-                        GoTo LockNoAction
+                        GoTo SkipRecord
                     End If
 
 
@@ -747,7 +740,7 @@ NotaInvoice:
 
             End If
 
-Lock1:
+InsertInvoice:
             With mInvoice
                 ' DisableLogging pairs with EnableLogging after the save.
                 .Execute("DisableLogging", Nothing, 0)
@@ -772,7 +765,7 @@ Lock1:
                     ' under the one that failed.
                     mLastDocStr = ""
                     .Execute("EnableLogging", Nothing, 0)
-                    GoTo CheckFirstScan
+                    GoTo CleanUp
                 End If
                 .Execute("EnableLogging", Nothing, 0)
             End With
@@ -781,10 +774,10 @@ Lock1:
         ' bSkipped keeps its value while the document key stays the same, so the later rows of a
         ' skipped document are skipped too without asking again.
         If bSkipped Then
-            GoTo LockNoAction
+            GoTo SkipRecord
         End If
 
-Lock1_1:
+CONTINUE_ROWS:
         AccountID = 0
         DepartmentID = 0
         ProjectID = 0
@@ -813,7 +806,7 @@ Lock1_1:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(UIStrings.safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRArticle", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & ": " & mArticle 'Add article
-                    GoTo CheckFirstScan
+                    GoTo CleanUp
                 End If
             Else
                 gArticleIDColl.Add(mArticle, ArtID)
@@ -830,7 +823,7 @@ Lock1_1:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(UIStrings.safStrings.str_ErrMissing) & " " & mSAFConnect.Parent.Translate("BRAccount", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & ": " & mAccount
-                    GoTo CheckFirstScan
+                    GoTo CleanUp
                 End If
             Else
                 gAccountIDColl.Add(mAccount, AccountID)
@@ -846,7 +839,7 @@ Lock1_1:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(UIStrings.safStrings.str_ErrMissing) & " " & mSAFConnect.Parent.Translate("EREMPLOYEE", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & ": " & mWorker
-                    GoTo CheckFirstScan
+                    GoTo CleanUp
                 End If
 
             Else
@@ -865,7 +858,7 @@ Lock1_1:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(UIStrings.safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRProject", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & ": " & mProject
-                    GoTo CheckFirstScan
+                    GoTo CleanUp
 
                 End If
 
@@ -885,7 +878,7 @@ Lock1_1:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(UIStrings.safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRDepartment", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & ": " & mDepartment
-                    GoTo CheckFirstScan
+                    GoTo CleanUp
 
                 End If
             Else
@@ -902,7 +895,7 @@ Lock1_1:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(UIStrings.safStrings.str_ErrAdd) & " " & mSAFConnect.Parent.Translate("GRDepartment", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & ": " & mRDepartment
-                    GoTo CheckFirstScan
+                    GoTo CleanUp
                 End If
             Else
                 ' Departments and ArtKoht share one cache, because both refer to GRDepartment.
@@ -919,7 +912,7 @@ Lock1_1:
                     mLogCol.Add(mStr)
                 Else
                     SaveRecord = SStr(UIStrings.safStrings.str_ErrMissing) & " " & mSAFConnect.Parent.Translate("BRAccount", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & ": " & mRAccount
-                    GoTo CheckFirstScan
+                    GoTo CleanUp
                 End If
             Else
                 gAccountIDColl.Add(mRAccount, RAccountID)
@@ -928,7 +921,7 @@ Lock1_1:
         End If
 
         ' The first pass stops here, before anything is written.
-        If bFirstScan Then GoTo SkipF2
+        If bFirstScan Then GoTo FirstScanOK
 
 
         ' With type M, Konto is booked to debit and ArtKonto to credit; type O swaps them. The
@@ -946,24 +939,23 @@ Lock1_1:
                 ", " & If(WorkerID = 0, "NULL", CStr(WorkerID)) & ", " & If(RAccountID = 0, "NULL", CStr(RAccountID)) & ", " & If(ProjectID = 0, "NULL", CStr(ProjectID)) & ", " & If(RDepartmentID = 0, "NULL", CStr(RDepartmentID)) & strValues & " FROM GRArticle A WHERE A.ID=" & ArtID
         End If
         bExecuted = mSAFConnect.ExecuteSQL(strSQL, AS_SQL_NOLOG)
-        If Not bExecuted Then GoTo CheckFirstScan
+        If Not bExecuted Then GoTo CleanUp
         SaveRecord = "OK!"
         Exit Function
 
-SkipF2:
+FirstScanOK:
 
         SaveRecord = "FirstScanOK!"
         Exit Function
 
 
-LockNoAction:
+SkipRecord:
         ' Clearing mInvoice keeps AfterUpdate from running on a skipped document.
         mInvoice = Nothing
         SaveRecord = SStr(UIStrings.safStrings.str_Skipped)
         Exit Function
-CheckFirstScan:
+CleanUp:
         fParams = Nothing
-        mObject = Nothing
 
         ' This is the fallback message when a path reaches here without setting one.
         If SaveRecord = "" Then

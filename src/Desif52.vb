@@ -127,11 +127,11 @@ Public Class Desif52
     ''' to the .err file and the dialogs.
     ''' </summary>
     Private Function ImportData(SAFConnect As ISAFConnect, FileName As String) As Object Implements ISAFImportExportNET.ImportData
-        ' mStr holds the message reported at Err_Out; mStr2 is the current row's result.
-        Dim mStr As String = ""
-        Dim mStr2 As String
+        ' sErr holds the message reported at Err_Out; sRowMessage is the current row's result.
+        Dim sErr As String = ""
+        Dim sRowMessage As String
         Dim mCodeErr As String
-        Dim LF As String = ""
+        Dim sMessages As String = ""
         Dim ErrDesc As String
         Dim mDir As String
         Dim mFile As String
@@ -141,7 +141,7 @@ Public Class Desif52
         Dim RowCount As Integer
         Dim R As Integer
         Dim i As Integer
-        Dim bOK As Boolean
+        Dim bImported As Boolean
         Dim bFirstScan As Boolean
         Dim ProjMap(6) As ProjMapStruct
         Dim mCodes(6) As String
@@ -197,9 +197,9 @@ Public Class Desif52
         With ProjMap(5) : .P_TABLE = "EREMPLOYEE" : .P_SOURCE_FIELD = "Teostaja" : .P_DEST_FIELD = "IDWorker" : .P_IN_ROWS = True : End With
         With ProjMap(6) : .P_TABLE = "GRArticle" : .P_SOURCE_FIELD = "Artikkel" : .P_DEST_FIELD = "IDGRArticle" : .P_IN_ROWS = True : End With
 
-        ' mStr is set before each stage, so a runtime error that jumps to Err_Out is reported with
+        ' sErr is set before each stage, so a runtime error that jumps to Err_Out is reported with
         ' the text of the stage that failed.
-        mStr = UIStrings.SStr(UIStrings.safStrings.str_ErrOpenFile)
+        sErr = UIStrings.SStr(UIStrings.safStrings.str_ErrOpenFile)
         ' This file has no Option Compare Text, so the extension is compared in lower case.
         If LCase(Right(FileName, 4)) <> ".dbf" Then GoTo Err_Out
         mOLEConn = New OleDbConnection
@@ -231,10 +231,10 @@ Public Class Desif52
         mDocTypeID = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "GRDocType", 0, False)
         mDocSeriesID = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "GRDocSeries", 0, False)
         If mDocTypeID = 0 Then
-            mStr = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER)
+            sErr = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER)
             GoTo Err_Out
         ElseIf mDocSeriesID = 0 Then
-            mStr = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER)
+            sErr = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.AS_LANG_NATIONAL, SAFLanguageEnum.AS_LANG_USER)
             GoTo Err_Out
         End If
 
@@ -244,7 +244,7 @@ Public Class Desif52
             Call mCallback.Notify(124, AS_NOTIFY_UPDATE_BAR, "", Nothing)
         End If
 
-        mStr = UIStrings.SStr(UIStrings.safStrings.str_ErrDataError)
+        sErr = UIStrings.SStr(UIStrings.safStrings.str_ErrDataError)
 
         bFirstScan = True
         mLogCol = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
@@ -252,7 +252,7 @@ Public Class Desif52
 FirstScan:
         For R = 0 To RowCount - 1
             mCurrentRow = DT.Rows(R)
-            mStr2 = ""
+            sRowMessage = ""
             ' OADate 0 is the "no date" marker, so an empty or invalid date fails the check below.
             mDocDate = Date.FromOADate(0)
             mDealDate = Date.FromOADate(0)
@@ -280,16 +280,16 @@ FirstScan:
             End If
 
             If CLng(mDocDate.ToOADate) = 0 Then
-                mStr2 = UIStrings.SStr(UIStrings.safStrings.str_ErrDocDate)
+                sRowMessage = UIStrings.SStr(UIStrings.safStrings.str_ErrDocDate)
             ElseIf mDocNo = "" Then
-                mStr2 = UIStrings.SStr(UIStrings.safStrings.str_ErrDocNoEmpty)
+                sRowMessage = UIStrings.SStr(UIStrings.safStrings.str_ErrDocNoEmpty)
             ElseIf mAmount = 0 Then
-                mStr2 = UIStrings.SStr(UIStrings.safStrings.str_ErrAmountIsEmpty)
+                sRowMessage = UIStrings.SStr(UIStrings.safStrings.str_ErrAmountIsEmpty)
             End If
 
             ' The decode: an empty code stays 0 and is written as NULL. A code found once is kept
             ' in CodeIDColl, so the second pass does not query it again.
-            If mStr2 = "" Then
+            If sRowMessage = "" Then
                 For i = 0 To UBound(ProjMap)
                     mIDs(i) = 0
                     If mCodes(i) <> "" Then
@@ -320,10 +320,10 @@ FirstScan:
                                     ' The set ignores duplicates, so a code used on many rows is
                                     ' listed once.
                                     mLogCol.Add(mCodeErr)
-                                ElseIf mStr2 = "" Then
+                                ElseIf sRowMessage = "" Then
                                     ' In the second pass the row is not written and its result is
                                     ' its first code that could not be decoded.
-                                    mStr2 = mCodeErr
+                                    sRowMessage = mCodeErr
                                 End If
                             End If
                         End If
@@ -332,7 +332,7 @@ FirstScan:
             End If
 
             If Not bFirstScan Then
-                If mStr2 = "" Then
+                If sRowMessage = "" Then
                     ' A new booking order starts when the date, deal date, number or description
                     ' changes. The previous one gets its AfterUpdate first.
                     If mLastDocStr <> CStr(mDocDate) & CStr(mDealDate) & mDocNo & mDescription Then
@@ -381,7 +381,7 @@ FirstScan:
 
                     If mInvoice Is Nothing Then
                         ' Every row of a booking order that could not be saved gets its message.
-                        mStr2 = mDocErr
+                        sRowMessage = mDocErr
                     Else
                         strFields = ""
                         strValues = ""
@@ -398,20 +398,20 @@ FirstScan:
                         Next
                         strSQL = "INSERT INTO " & mDocName & "Row (Amount, ID" & mDocName & strFields & ") VALUES (" & SQLDouble(mAmount) & ", " & CStr(mInvoice.Field("ID")) & strValues & ")"
                         If mSAFConnect.ExecuteSQL(strSQL, AS_SQL_NOLOG) Then
-                            mStr2 = "OK!"
+                            sRowMessage = "OK!"
                         Else
-                            mStr2 = UIStrings.SStr(UIStrings.safStrings.str_ErrInsertRecord)
+                            sRowMessage = UIStrings.SStr(UIStrings.safStrings.str_ErrInsertRecord)
                         End If
                     End If
                 End If
 
                 ' The status is padded to 40 characters, as in BDImport.
-                LF = If(Trim(LF) = "", "", LF & vbCrLf) & UIStrings.SStr(UIStrings.safStrings.str_row) & R + 1 & " " & mStr2 & New String(" "c, 40 - If(Len(mStr2) < 40, Len(mStr2), 39)) & " Doc no: " & mDocNo & "   Date: " & mDocDate
+                sMessages = If(Trim(sMessages) = "", "", sMessages & vbCrLf) & UIStrings.SStr(UIStrings.safStrings.str_row) & R + 1 & " " & sRowMessage & New String(" "c, 40 - If(Len(sRowMessage) < 40, Len(sRowMessage), 39)) & " Doc no: " & mDocNo & "   Date: " & mDocDate
             End If
 
             If Not mCallback Is Nothing Then
                 ' A False return from Notify means the user cancelled. CleanUp skips the log and
-                ' dialogs, and bOK stays False, so the file is not renamed.
+                ' dialogs, and bImported stays False, so the file is not renamed.
                 If Not mCallback.Notify(124, AS_NOTIFY_UPDATE_BAR, "", Nothing) Then
                     GoTo CleanUp
                 End If
@@ -419,16 +419,16 @@ FirstScan:
         Next
 
         If bFirstScan Then
-            mStr2 = ""
+            sRowMessage = ""
             For Each mLog In mLogCol
-                mStr2 = mStr2 & vbCrLf & mLog
+                sRowMessage = sRowMessage & vbCrLf & mLog
             Next
-            If mStr2 <> "" Then
+            If sRowMessage <> "" Then
                 ' The codes that could not be decoded head the log.
-                LF = mStr2
+                sMessages = sRowMessage
                 ' Only Yes starts the writing pass. Any other answer goes to NextFile, so
                 ' nothing is written and the file keeps its name.
-                If mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrLogQuestion) & vbCrLf & mStr2, SAFMsgBoxStyle.safYesNo Or SAFMsgBoxStyle.safExclamation Or SAFMsgBoxStyle.safDefaultButton2, "", "", 0) <> SAFMsgBoxResult.safYES Then
+                If mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrLogQuestion) & vbCrLf & sRowMessage, SAFMsgBoxStyle.safYesNo Or SAFMsgBoxStyle.safExclamation Or SAFMsgBoxStyle.safDefaultButton2, "", "", 0) <> SAFMsgBoxResult.safYES Then
                     GoTo NextFile
                 End If
             End If
@@ -441,16 +441,16 @@ FirstScan:
         ' it here.
         AfterUpdate(mInvoice)
 
-        bOK = True
+        bImported = True
 
 NextFile:
-        mStr = LF
+        sErr = sMessages
         ' The description must be read before On Error Resume Next, which clears Err.
         ErrDesc = Err.Description
         On Error Resume Next
         ' The log replaces the last three characters of the path, so "K1.dbf" becomes "K1.err".
         Dim wStream As StreamWriter = New StreamWriter(Left(FileName, Len(FileName) - 3) & "err")
-        wStream.WriteLine("****** Errors " & Today() & " " & TimeOfDay & " ******" & vbCrLf & mStr & vbCrLf & ErrDesc)
+        wStream.WriteLine("****** Errors " & Today() & " " & TimeOfDay & " ******" & vbCrLf & sErr & vbCrLf & ErrDesc)
         wStream.Close()
         If Not mCallback Is Nothing And Not bFirstScan Then
             Call mCallback.Notify(124, AS_NOTIFY_STATUS_TEXT, " ", Nothing)
@@ -458,24 +458,24 @@ NextFile:
 
             ' The results window opens only after the writing pass.
             Dim Result As frmImpMessagesBase = New frmImpMessagesBase
-            Result.Messages = LF
+            Result.Messages = sMessages
             Result.ShowDialog()
             Result.Dispose()
             Result = Nothing
         End If
-        ' Clearing mStr makes the fall-through into Err_Out write and show nothing.
-        mStr = ""
+        ' Clearing sErr makes the fall-through into Err_Out write and show nothing.
+        sErr = ""
 
 Err_Out:
         ErrDesc = Err.Description
         On Error Resume Next
-        If mStr <> "" Then
+        If sErr <> "" Then
             Dim errStream As StreamWriter = New StreamWriter(Left(FileName, Len(FileName) - 3) & "err")
-            errStream.WriteLine("****** Errors " & Today() & " " & TimeOfDay & " ******" & vbCrLf & mStr & vbCrLf & ErrDesc)
+            errStream.WriteLine("****** Errors " & Today() & " " & TimeOfDay & " ******" & vbCrLf & sErr & vbCrLf & ErrDesc)
             errStream.Close()
             If Not mCallback Is Nothing Then
                 Call mCallback.Notify(124, AS_NOTIFY_STATUS_TEXT, " ", Nothing)
-                Call mCallback.MsgBox(124, mStr & vbCrLf & ErrDesc, SAFMsgBoxStyle.saExclamation, "", "", 0)
+                Call mCallback.MsgBox(124, sErr & vbCrLf & ErrDesc, SAFMsgBoxStyle.saExclamation, "", "", 0)
             End If
         End If
 CleanUp:
@@ -490,7 +490,7 @@ CleanUp:
 
         ' Only a completed import renames the file to .old, so a failed, declined or cancelled file
         ' can be imported again.
-        If bOK Then
+        If bImported Then
             Rename(FileName, FileName & ".old")
         End If
 
