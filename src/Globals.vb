@@ -75,16 +75,16 @@ Friend Module Globals
             With mSAFConnect.Parent
                 ' Single quotes in FieldValue are doubled for the SQL literal, e.g. O'Neil becomes
                 ' 'O''Neil'.
-                Dim rsRegiter As ISAFObject = mSAFConnect.Parent.InitObject("select ID, SYS_FLAGS from " & RegName & " where " & strFieldName & "='" & Replace(FieldValue, "'", "''") & "'", , , , SAFRecordSetType.astConfig)
+                Dim rsRegister As ISAFObject = mSAFConnect.Parent.InitObject("select ID, SYS_FLAGS from " & RegName & " where " & strFieldName & "='" & Replace(FieldValue, "'", "''") & "'", , , , SAFRecordSetType.astConfig)
 
-                If rsRegiter.EOF Then
+                If rsRegister.EOF Then
                     If NotAdd Then
                         GetRegisterID = 0
                     Else
                         ' The 0=1 filter opens an empty set just for AddNew, without loading
                         ' existing rows.
-                        rsRegiter = mSAFConnect.Parent.InitObject(RegName, , "0=1", , SAFRecordSetType.astConfig)
-                        With rsRegiter
+                        rsRegister = mSAFConnect.Parent.InitObject(RegName, , "0=1", , SAFRecordSetType.astConfig)
+                        With rsRegister
                             .AddNew()
                             .Field(strFieldName) = FieldValue
                             .Field("code") = FieldValue
@@ -102,16 +102,16 @@ Friend Module Globals
                         End With
                     End If
                 Else
-                    GetRegisterID = CInt(rsRegiter.Field("ID"))
+                    GetRegisterID = CInt(rsRegister.Field("ID"))
                 End If
             End With
 
         ElseIf strFieldName = "ExportCode" Then
 
             With mSAFConnect.Parent
-                Dim rsRegiter As ISAFObject = mSAFConnect.Parent.InitObject("select ID, SYS_FLAGS from " & RegName & " where " & strFieldName & "='" & Replace(FieldValue, "'", "''") & "'", , , , SAFRecordSetType.astConfig)
+                Dim rsRegister As ISAFObject = mSAFConnect.Parent.InitObject("select ID, SYS_FLAGS from " & RegName & " where " & strFieldName & "='" & Replace(FieldValue, "'", "''") & "'", , , , SAFRecordSetType.astConfig)
 
-                If rsRegiter.EOF Then
+                If rsRegister.EOF Then
                     ' Lookup order is ExportCode, then Code, then DXCode.
                     Dim rsByCode As ISAFObject = mSAFConnect.Parent.InitObject("select ID,ExportCode, SYS_FLAGS from " & RegName & " where Code='" & Replace(FieldValue, "'", "''") & "'", , , , SAFRecordSetType.astConfig)
 
@@ -122,8 +122,8 @@ Friend Module Globals
                             If NotAdd Then
                                 GetRegisterID = 0
                             Else
-                                rsRegiter = mSAFConnect.Parent.InitObject(RegName, , "0=1", , SAFRecordSetType.astConfig)
-                                With rsRegiter
+                                rsRegister = mSAFConnect.Parent.InitObject(RegName, , "0=1", , SAFRecordSetType.astConfig)
+                                With rsRegister
                                     .AddNew()
                                     .Field(strFieldName) = FieldValue
                                     .Field("code") = FieldValue
@@ -159,8 +159,8 @@ Friend Module Globals
                                 ' With adding allowed, a match by DXCode or Code does not reuse
                                 ' that entry. A new one is created whose code and name carry the
                                 ' _PDImport suffix.
-                                rsRegiter = mSAFConnect.Parent.InitObject(RegName, , "0=1", , SAFRecordSetType.astConfig)
-                                With rsRegiter
+                                rsRegister = mSAFConnect.Parent.InitObject(RegName, , "0=1", , SAFRecordSetType.astConfig)
+                                With rsRegister
                                     .AddNew()
                                     .Field(strFieldName) = FieldValue
                                     .Field("code") = FieldValue & "_PDImport"
@@ -190,8 +190,8 @@ Friend Module Globals
                                 GetRegisterID = CInt(rsByCode.Field("ID"))
                             End If
                         Else
-                            rsRegiter = mSAFConnect.Parent.InitObject(RegName, , "0=1", , SAFRecordSetType.astConfig)
-                            With rsRegiter
+                            rsRegister = mSAFConnect.Parent.InitObject(RegName, , "0=1", , SAFRecordSetType.astConfig)
+                            With rsRegister
                                 .AddNew()
                                 .Field(strFieldName) = FieldValue
                                 .Field("code") = FieldValue & "_PDImport"
@@ -214,7 +214,7 @@ Friend Module Globals
                         End If
                     End If
                 Else
-                    GetRegisterID = CInt(rsRegiter.Field("ID"))
+                    GetRegisterID = CInt(rsRegister.Field("ID"))
                 End If
             End With
 

@@ -153,7 +153,7 @@ Module UIStrings
         If sID <= safStrings.str_First Or sID >= safStrings.str_Last Then
             ' Both sentinels and any ID outside them return an empty string.
             out = ""
-            GoTo Precall_Exit
+            GoTo PreCall_Exit
         End If
 
         ' возвращаем текст без форматирования
