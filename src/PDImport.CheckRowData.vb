@@ -501,7 +501,7 @@ Partial Public Class PDImport
                 mDocDate = If(IsDate(mDataFields(mFields.Item("VormKuup"))), CDate(mDataFields(mFields.Item("VormKuup"))), #12/30/1899#)
             End If
             If mFields.ContainsKey("Kuupaev") Then
-                mDealDate = If(IsDate(mDataFields(mFields.Item("Kuupaev"))), CDate(mDataFields(CShort(mFields.Item("Kuupaev")))), #12/30/1899#)
+                mDealDate = If(IsDate(mDataFields(mFields.Item("Kuupaev"))), CDate(mDataFields(mFields.Item("Kuupaev"))), #12/30/1899#)
             End If
             If mFields.ContainsKey("Konto") Then
                 mAccount = FieldToText(mDataFields(mFields.Item("Konto")))
@@ -532,7 +532,7 @@ Partial Public Class PDImport
                 mTermPayment = FieldToText(mDataFields(mFields.Item("Makseting")))
             End If
             If mFields.ContainsKey("Makseaeg") Then
-                mPromptDate = If(IsDate(mDataFields(mFields.Item("Makseaeg"))), CDate(mDataFields(CShort(mFields.Item("Makseaeg")))), #12/30/1899#)
+                mPromptDate = If(IsDate(mDataFields(mFields.Item("Makseaeg"))), CDate(mDataFields(mFields.Item("Makseaeg"))), #12/30/1899#)
             End If
             If mFields.ContainsKey("MaProtsent") Then
                 mPenaltyPercent = Replace(mDataFields(mFields.Item("MaProtsent")), ".", ",")
@@ -733,14 +733,14 @@ Partial Public Class PDImport
                 For Each mKey In UCol
                     ' Each UCol name must be a key in mFields. Otherwise the lookup fails, is
                     ' skipped, and the name is left out of UFields.
-                    UFields.Add(mKey, mDataFields(CShort(mFields.Item(mKey))))
+                    UFields.Add(mKey, mDataFields(mFields.Item(mKey)))
                 Next
             End If
             RFields = Nothing
             RFields = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             If RCol.Count > 0 Then
                 For Each rFieldName In RCol
-                    RFields.Add(rFieldName, mDataFields(CShort(mFields.Item(rFieldName))))
+                    RFields.Add(rFieldName, mDataFields(mFields.Item(rFieldName)))
                 Next
             End If
             ' The error handler is restored before the shared post-processing and checks.

@@ -20,7 +20,7 @@ Partial Public Class PDImport
     ''' so the source file is not renamed.
     ''' </summary>
     Private Function ISAFImportExportNET_ImportData(ByVal SAFConnect As ISAFConnect, ByVal FileName As String) As Object Implements ISAFImportExportNET.ImportData
-        Dim sFileText, mLogMessage, sRowMessage, sMessages, sErrDescription, sFolder, sFileName, sField As String
+        Dim sFileText, sErr, sRowMessage, sMessages, sErrDescription, sFolder, sFileName, sField As String
         Dim FileRows(), Fields() As String
         Dim i, j, iBDBookingO As Integer
         Dim bImported As Boolean
@@ -28,11 +28,11 @@ Partial Public Class PDImport
         Dim oParams As ISAFParams
         Dim strWriter As StreamWriter
         Dim strReader As StreamReader
-        mLogMessage = ""
+        sErr = ""
         sMessages = ""
         ReDim FileRows(-1)
-        ' Any runtime error jumps to ExitPoint, which logs whatever mLogMessage holds at that
-        ' moment. mLogMessage is therefore set ahead of each stage so the log names the stage that
+        ' Any runtime error jumps to ExitPoint, which logs whatever sErr holds at that
+        ' moment. sErr is therefore set ahead of each stage so the log names the stage that
         ' failed.
         On Error GoTo ExitPoint
 
@@ -44,28 +44,28 @@ Partial Public Class PDImport
             Exit Function
         End If
 
-        Dim ODoc As ISAFObject
+        Dim rsUnit As ISAFObject
         ' The unit is looked up in order: SAFINDEX 'SAFTk', then code 'tk', then code '-'. The
         ' first match becomes the default unit for rows.
-        ODoc = mSAFConnect.Parent.InitObject("Select ID from GRUnit where SAFINDEX='SAFTk'", "", "", "", SAFRecordSetType.SAFUpdatableRecordset)
-        If ODoc.EOF Then
-            ODoc = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='tk'", "", "", "", SAFRecordSetType.SAFUpdatableRecordset)
+        rsUnit = mSAFConnect.Parent.InitObject("Select ID from GRUnit where SAFINDEX='SAFTk'", "", "", "", SAFRecordSetType.SAFUpdatableRecordset)
+        If rsUnit.EOF Then
+            rsUnit = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='tk'", "", "", "", SAFRecordSetType.SAFUpdatableRecordset)
         End If
-        If ODoc.EOF Then
-            ODoc = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='-'", "", "", "", SAFRecordSetType.SAFUpdatableRecordset)
+        If rsUnit.EOF Then
+            rsUnit = mSAFConnect.Parent.InitObject("Select ID from GRUnit where Code='-'", "", "", "", SAFRecordSetType.SAFUpdatableRecordset)
         End If
-        If ODoc.EOF Then
+        If rsUnit.EOF Then
             mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrUnit), SAFMsgBoxStyle.safExclamation, "", "", 0)
             GoTo ExitPoint
         End If
-        mDefaultIDGRUnit = CInt(ODoc.Field("ID"))
-        ODoc = Nothing
+        mDefaultIDGRUnit = CInt(rsUnit.Field("ID"))
+        rsUnit = Nothing
 
         mSAFServer = mSAFConnect.Parent
 
         ' Any failure while reading or opening the source from here on is reported as an open-file
         ' error.
-        mLogMessage = UIStrings.SStr(UIStrings.safStrings.str_ErrOpenFile)
+        sErr = UIStrings.SStr(UIStrings.safStrings.str_ErrOpenFile)
 
         If Right(FileName, 4) = ".txt" OrElse Right(FileName, 4) = ".csv" Then
             ' .txt või .csv faili algne kood
@@ -139,7 +139,7 @@ Partial Public Class PDImport
             mDocName = "PDInvoice" 'Sisendi tüüp O või J
             bJae = True
         Else
-            mLogMessage = UIStrings.SStr(UIStrings.safStrings.str_ErrInvalidType)
+            sErr = UIStrings.SStr(UIStrings.safStrings.str_ErrInvalidType)
             GoTo ExitPoint
         End If
 
@@ -154,9 +154,9 @@ Partial Public Class PDImport
             End If
         End If
         If mDocTypeID = 0 Then
-            mLogMessage = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault)
+            sErr = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault)
         ElseIf mDocSeriesID = 0 Then
-            mLogMessage = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault)
+            sErr = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault)
         Else
             If Not mCallback Is Nothing Then
                 ' Each row adds one step per pass, so 10 rows give a maximum of 22: two passes of
@@ -165,7 +165,7 @@ Partial Public Class PDImport
                 mCallback.Notify(124, enuSAFNotifies.safGAUGEINCREMENTVALUE, "", Nothing)
             End If
 
-            mLogMessage = UIStrings.SStr(UIStrings.safStrings.str_ErrDataError)
+            sErr = UIStrings.SStr(UIStrings.safStrings.str_ErrDataError)
             bFirstScan = True
 
             'First scan
@@ -181,9 +181,9 @@ Partial Public Class PDImport
                         ' "U_Date", so later lookups only need the U_ and I_ names.
                         If Left(sField, 2) = "H_" Or Left(sField, 2) = "L_" Then
                             If Left(sField, 2) = "H_" Then
-                                sField = "U_" & Right(sField, CInt(Len(sField)) - 2)
+                                sField = "U_" & Right(sField, Len(sField) - 2)
                             Else
-                                sField = "I_" & Right(sField, CInt(Len(sField)) - 2)
+                                sField = "I_" & Right(sField, Len(sField) - 2)
                             End If
                             UCol.Add(sField)
                         End If
@@ -217,11 +217,11 @@ Partial Public Class PDImport
                         ' A missing booking type or series stops the whole import before any row
                         ' is read.
                         If mBDocTypeID = 0 Then
-                            mLogMessage = mSAFConnect.Parent.Translate("BDBookingO", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault)
+                            sErr = mSAFConnect.Parent.Translate("BDBookingO", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault)
                             GoTo ExitPoint
                         End If
                         If mBDocSeriesID = 0 Then
-                            mLogMessage = mSAFConnect.Parent.Translate("BDBookingO", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault)
+                            sErr = mSAFConnect.Parent.Translate("BDBookingO", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault)
                             GoTo ExitPoint
                         End If
                     Else
@@ -369,9 +369,9 @@ Partial Public Class PDImport
                     sField = Fields(j)
                     If Left(sField, 2) = "H_" Or Left(sField, 2) = "L_" Then
                         If Left(sField, 2) = "H_" Then
-                            sField = "U_" & Right(sField, CInt(Len(sField)) - 2)
+                            sField = "U_" & Right(sField, Len(sField) - 2)
                         Else
-                            sField = "I_" & Right(sField, CInt(Len(sField)) - 2)
+                            sField = "I_" & Right(sField, Len(sField) - 2)
                         End If
                         UCol.Add(sField)
                     ElseIf Left(sField, 2) = "U_" Or Left(sField, 2) = "I_" Then
@@ -404,11 +404,11 @@ Partial Public Class PDImport
                     mBDocTypeID = mSAFConnect.GetUserOption(mSAFConnect.UserID, "BDBookingO", "GRDocType", 0, False)
                     mBDocSeriesID = mSAFConnect.GetUserOption(mSAFConnect.UserID, "BDBookingO", "GRDocSeries", 0, False)
                     If mBDocTypeID = 0 Then
-                        mLogMessage = mSAFConnect.Parent.Translate("BDBookingO", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault)
+                        sErr = mSAFConnect.Parent.Translate("BDBookingO", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault)
                         GoTo ExitPoint
                     End If
                     If mBDocSeriesID = 0 Then
-                        mLogMessage = mSAFConnect.Parent.Translate("BDBookingO", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault)
+                        sErr = mSAFConnect.Parent.Translate("BDBookingO", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.safLanguageUser, SAFLanguageEnum.safLanguageDefault)
                         GoTo ExitPoint
                     End If
                 Else
@@ -547,7 +547,7 @@ ExError:
             End If
 
 
-            mLogMessage = sMessages
+            sErr = sMessages
             ' Captured here so the log also shows any error that led here.
             sErrDescription = Err.Description
 
@@ -569,7 +569,7 @@ ExError:
                 Else
                     strWriter = New StreamWriter(Left(FileName, Len(FileName) - 3) & "err")
                 End If
-                strWriter.WriteLine("****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & mLogMessage & vbCrLf & sErrDescription)
+                strWriter.WriteLine("****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & sErr & vbCrLf & sErrDescription)
                 strWriter.Close()
 
                 ' The message window appears only after the second pass.
@@ -586,23 +586,23 @@ ExError:
                 End If
             End If
             ' Cleared so the ExitPoint block below does not log the same messages again.
-            mLogMessage = ""
+            sErr = ""
         End If
 ' Reached by errors and early exits. It writes the stage message together with the error text.
 ExitPoint:
         sErrDescription = Err.Description
         On Error Resume Next
-        If mLogMessage <> "" Then
+        If sErr <> "" Then
             If bUseAccDB = True Then
                 strWriter = New StreamWriter(Left(FileName, Len(FileName) - 5) & "err")
             Else
                 strWriter = New StreamWriter(Left(FileName, Len(FileName) - 3) & "err")
             End If
-            strWriter.WriteLine("****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & mLogMessage & vbCrLf & sErrDescription)
+            strWriter.WriteLine("****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & sErr & vbCrLf & sErrDescription)
             strWriter.Close()
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, enuSAFNotifies.safGAUGEADDMESSAGE, " ", Nothing)
-                mCallback.MsgBox(124, mLogMessage & vbCrLf & sErrDescription, SAFMsgBoxStyle.safExclamation, "", "", 0)
+                mCallback.MsgBox(124, sErr & vbCrLf & sErrDescription, SAFMsgBoxStyle.safExclamation, "", "", 0)
             End If
         End If
 
