@@ -69,10 +69,10 @@ Partial Public Class PDImport
             Next UField
         End If
 
-        ' A new invoice header starts whenever this string differs from the one saved at 758.
+        ' A new invoice header starts whenever this string differs from the one saved below.
         ' Rows with an equal string are written under the current invoice. Option Compare Text
         ' makes the comparison ignore case, so header values that differ only in case continue
-        ' the same invoice. The field list here and the one at 758 must match in content and
+        ' the same invoice. The field list here and the one below must match in content and
         ' order, or every row would look like a new header.
         If mLastDocStr <> mPartner & mPartnerName & mDocDate & mSisKuup & mDealDate & mAccount & mAccountName & mTax & mTaxAmount & _
                           mDocNo & mTermPayment & mCurrency & mRate & mSTLLipp & mPayer & mPayerName & mStore & mDepartment & _
@@ -919,7 +919,7 @@ PayerDone:
                         Case SStr(safStrings.str_RecreateBDBookingO)
                             eAction = eActions.eRecreateBDBookingO
                             ' The existing invoice is kept as it is: no new header, no rows
-                            ' (see 1563) and no AfterUpdate. Only the booking is rebuilt and
+                            ' (see bSkipInvoice) and no AfterUpdate. Only the booking is rebuilt and
                             ' then linked to it.
                             bSkipInvoice = True
                             GoTo INSERTBDBOOKINGO
@@ -1149,7 +1149,7 @@ INSERTBDBOOKINGO:
             End If
 
         End If
-        ' bSkipAll is kept between calls and is cleared only at 74, when a different header
+        ' bSkipAll is kept between calls and is cleared only above, when a different header
         ' arrives. After Skip or Skip all, every later row of that invoice also ends here
         ' without being written.
         If bSkipAll Then GoTo SkipRecord
