@@ -8,9 +8,7 @@ Partial Public Class PDImport
     Implements SAFPluginNET.ISAFImportExportNET
 
     Public Function ExportData(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements ISAFImportExportNET.ExportData
-        Dim result As Object = Nothing
-
-        Return result
+        Return Nothing
     End Function
 
     ''' <summary>
@@ -24,8 +22,6 @@ Partial Public Class PDImport
     Public Property Mode As String Implements ISAFImportExportNET.Mode
 
     Public Function SetOptions(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object) As Boolean Implements ISAFImportExportNET.SetOptions
-        Dim result As Boolean
-
-        Return result
+        Return False
     End Function
 End Class
