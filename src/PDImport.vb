@@ -21,7 +21,7 @@ Partial Public Class PDImport
     Private mProperties As Mellaria.SAF.SAFParamsTypeLib.ISAFParams
 
     ''' <summary>
-    ''' The flag is only declared here. It holds False until something sets it.
+    ''' ImportData sets the flag for a .dbf or .accdb file and clears it for any other.
     ''' </summary>
     Private mUseADO As Boolean
     ''' <summary>
